@@ -134,6 +134,34 @@ Public Class ByteUpDown
 	End Property
 	Private Shared _cmdDown As RoutedCommand
 
+	''' <summary>
+	''' Registers the properties and routed events, gives the class its default style from
+	''' Themes/Generic.xaml, binds the shared commands to their handlers, and hooks the base
+	''' class's settings to this class's callbacks.
+	''' </summary>
+	Shared Sub New()
+		MinimumProperty = DependencyProperty.Register("Minimum", GetType(Byte), GetType(ByteUpDown), New PropertyMetadata(Byte.MinValue, New PropertyChangedCallback(AddressOf onMinimumChanged)), AddressOf ValidateValue)
+		MaximumProperty = DependencyProperty.Register("Maximum", GetType(Byte), GetType(ByteUpDown), New PropertyMetadata(Byte.MaxValue, New PropertyChangedCallback(AddressOf onMaximumChanged)), AddressOf ValidateValue)
+		ValueProperty = DependencyProperty.Register("Value", GetType(Byte), GetType(ByteUpDown), New PropertyMetadata(CByte(0), New PropertyChangedCallback(AddressOf onValueChanged)), AddressOf ValidateValue)
+		IncrementProperty = DependencyProperty.Register("Increment", GetType(Byte), GetType(ByteUpDown), New PropertyMetadata(CByte(1), New PropertyChangedCallback(AddressOf onIncrementChanged)), AddressOf ValidateIncrementValue)
+
+		ValueChangedEvent = EventManager.RegisterRoutedEvent("ValueChanged", RoutingStrategy.Bubble, GetType(RoutedPropertyChangedEventHandler(Of Byte)), GetType(ByteUpDown))
+		MinimumChangedEvent = EventManager.RegisterRoutedEvent("MinimumChanged", RoutingStrategy.Bubble, GetType(RoutedPropertyChangedEventHandler(Of Byte)), GetType(ByteUpDown))
+		MaximumChangedEvent = EventManager.RegisterRoutedEvent("MaximumChanged", RoutingStrategy.Bubble, GetType(RoutedPropertyChangedEventHandler(Of Byte)), GetType(ByteUpDown))
+
+		DefaultStyleKeyProperty.OverrideMetadata(GetType(ByteUpDown), New FrameworkPropertyMetadata(GetType(ByteUpDown)))
+
+		_cmdUp = New RoutedCommand("cmdUp", GetType(UpDownBase))
+		_cmdDown = New RoutedCommand("cmdDown", GetType(UpDownBase))
+		CommandManager.RegisterClassCommandBinding(GetType(ByteUpDown), New CommandBinding(_cmdUp, AddressOf cmdUp_Executed, AddressOf cmdUp_CanExecute))
+		CommandManager.RegisterClassCommandBinding(GetType(ByteUpDown), New CommandBinding(_cmdDown, AddressOf cmdDown_Executed, AddressOf cmdDown_CanExecute))
+
+		ValueFormatProperty.OverrideMetadata(GetType(ByteUpDown), New FrameworkPropertyMetadata(AddressOf onValueFormatChanged))
+		ErrorTemplateProperty.OverrideMetadata(GetType(ByteUpDown), New FrameworkPropertyMetadata(AddressOf onErrorTemplateChanged))
+		ErrorMessageOnIncorrectValueTypeProperty.OverrideMetadata(GetType(ByteUpDown), New FrameworkPropertyMetadata(AddressOf ErrorMessageOnIncorrectValueTypeChanged))
+		ErrorMessageOnValueOutOfRangeProperty.OverrideMetadata(GetType(ByteUpDown), New FrameworkPropertyMetadata(AddressOf ErrorMessageOnValueOutOfRangePropertyChanged))
+	End Sub
+
 	Private Shared Sub ErrorMessageOnIncorrectValueTypeChanged(sender As DependencyObject, e As DependencyPropertyChangedEventArgs)
 		Dim numUpDown As ByteUpDown = TryCast(sender, ByteUpDown)
 		Dim newErrorMessage As String
@@ -162,8 +190,8 @@ Public Class ByteUpDown
 		Dim numUpDown As ByteUpDown = TryCast(sender, ByteUpDown)
 		Dim txtBox As TextBox
 		If numUpDown IsNot Nothing Then
-			' Before the template is applied this finds nothing and the change is dropped;
-			' OnApplyTemplate does not reapply it.
+			' Before the template is applied this finds nothing; OnApplyTemplate then applies the
+			' current ErrorTemplate.
 			txtBox = TryCast(numUpDown.GetTemplateChild("PART_Value"), TextBox)
 
 			If txtBox IsNot Nothing Then
@@ -471,6 +499,11 @@ Public Class ByteUpDown
 					.MaximumValue = Maximum
 					.ValidatesOnTargetUpdated = True
 				End With
+
+				' An ErrorTemplate set before the template existed is applied here.
+				If ErrorTemplate IsNot Nothing Then
+					txtVal.SetValue(Validation.ErrorTemplateProperty, ErrorTemplate)
+				End If
 
 				RefreshBinding(txtVal)
 

@@ -49,8 +49,8 @@ Public Class DecimalUpDown
     End Sub
 
     ''' <summary>
-    ''' Applied straight to PART_Value, so it takes effect only once the template exists. A
-    ''' change made earlier finds no text box and is not kept here.
+    ''' Applied straight to PART_Value once the template exists. A change made earlier finds no
+    ''' text box here, and OnApplyTemplate applies it instead.
     ''' </summary>
     Private Shared Sub onErrorTemplateChanged(sender As DependencyObject, e As DependencyPropertyChangedEventArgs)
         Dim DecUpDown As DecimalUpDown = TryCast(sender, DecimalUpDown)
@@ -410,6 +410,10 @@ Public Class DecimalUpDown
                     .ValidatesOnTargetUpdated = True
                 End With
 
+                If ErrorTemplate Is Nothing = False Then
+                    txtValue.SetValue(Validation.ErrorTemplateProperty, ErrorTemplate)
+                End If
+
                 RefreshBinding(txtValue)
 
 
@@ -472,9 +476,10 @@ Public Class DecimalUpDown
                     .RelativeSource = New RelativeSource(RelativeSourceMode.FindAncestor, GetType(DecimalUpDown), 1)
                     .Path = New PropertyPath("Value")
                     .Mode = BindingMode.TwoWay
-                    ' Copies the trigger from the binding on Value, so typed text reaches the
-                    ' source when the outer binding asks.
-                    .UpdateSourceTrigger = BindingOperations.GetBinding(Me, ValueProperty).UpdateSourceTrigger
+                    ' Copies the trigger from a binding on Value, so typed text reaches the
+                    ' source when the outer binding asks. Without one, the TextBox default applies.
+                    Dim valueBinding As Binding = BindingOperations.GetBinding(Me, ValueProperty)
+                    If valueBinding Is Nothing = False Then .UpdateSourceTrigger = valueBinding.UpdateSourceTrigger
                     .NotifyOnValidationError = True
 
                     ' An empty language tag falls back to the current culture. Example:
@@ -608,7 +613,7 @@ Public Class DecimalUpDown
     End Enum
 
     Shared Sub New()
-
+        DefaultStyleKeyProperty.OverrideMetadata(GetType(DecimalUpDown), New FrameworkPropertyMetadata(GetType(DecimalUpDown)))
 
         Dim upCanExecuteHandler As CanExecuteRoutedEventHandler = AddressOf cmdUp_CanExecute
         Dim upExecutedHandler As ExecutedRoutedEventHandler = AddressOf cmdUp_Executed
@@ -619,6 +624,14 @@ Public Class DecimalUpDown
         Dim downCanExecuteHandler As CanExecuteRoutedEventHandler = AddressOf cmdDown_CanExecute
         Dim downExecutedHandler As ExecutedRoutedEventHandler = AddressOf cmdDown_Executed
         _cmdDown = New RoutedCommand("cmdDown", GetType(UpDownBase))
+
+        CommandManager.RegisterClassCommandBinding(GetType(DecimalUpDown), New CommandBinding(_cmdUp, upExecutedHandler, upCanExecuteHandler))
+        CommandManager.RegisterClassCommandBinding(GetType(DecimalUpDown), New CommandBinding(_cmdDown, downExecutedHandler, downCanExecuteHandler))
+
+        ValueFormatProperty.OverrideMetadata(GetType(DecimalUpDown), New FrameworkPropertyMetadata(AddressOf onValueFormatChanged))
+        ErrorTemplateProperty.OverrideMetadata(GetType(DecimalUpDown), New FrameworkPropertyMetadata(AddressOf onErrorTemplateChanged))
+        ErrorMessageOnIncorrectValueTypeProperty.OverrideMetadata(GetType(DecimalUpDown), New FrameworkPropertyMetadata(AddressOf ErrorMessageOnIncorrectValueTypeChanged))
+        ErrorMessageOnValueOutOfRangeProperty.OverrideMetadata(GetType(DecimalUpDown), New FrameworkPropertyMetadata(AddressOf ErrorMessageOnValueOutOfRangePropertyChanged))
     End Sub
 
     Public Property Minimum() As Decimal

@@ -209,6 +209,24 @@ Public Class DoubleUpDown
         End Get
     End Property
 
+    ''' <summary>
+    ''' Gives the class its default style from Themes/Generic.xaml, binds the shared commands to
+    ''' their handlers, and hooks the base class's settings to this class's callbacks.
+    ''' </summary>
+    Shared Sub New()
+        DefaultStyleKeyProperty.OverrideMetadata(GetType(DoubleUpDown), New FrameworkPropertyMetadata(GetType(DoubleUpDown)))
+
+        _cmdUp = New RoutedCommand("cmdUp", GetType(UpDownBase))
+        _cmdDown = New RoutedCommand("cmdDown", GetType(UpDownBase))
+        CommandManager.RegisterClassCommandBinding(GetType(DoubleUpDown), New CommandBinding(_cmdUp, AddressOf cmdUp_Executed, AddressOf cmdUp_CanExecute))
+        CommandManager.RegisterClassCommandBinding(GetType(DoubleUpDown), New CommandBinding(_cmdDown, AddressOf cmdDown_Executed, AddressOf cmdDown_CanExecute))
+
+        ValueFormatProperty.OverrideMetadata(GetType(DoubleUpDown), New FrameworkPropertyMetadata(AddressOf onValueFormatChanged))
+        ErrorTemplateProperty.OverrideMetadata(GetType(DoubleUpDown), New FrameworkPropertyMetadata(AddressOf onErrorTemplateChanged))
+        ErrorMessageOnIncorrectValueTypeProperty.OverrideMetadata(GetType(DoubleUpDown), New FrameworkPropertyMetadata(AddressOf ErrorMessageOnIncorrectValueTypeChanged))
+        ErrorMessageOnValueOutOfRangeProperty.OverrideMetadata(GetType(DoubleUpDown), New FrameworkPropertyMetadata(AddressOf ErrorMessageOnValueOutOfRangePropertyChanged))
+    End Sub
+
 #End Region
 
 #Region "Property changed callback handlers"
@@ -262,7 +280,7 @@ Public Class DoubleUpDown
                 Try
                     ' The error template goes on the TextBox, because the validation errors belong
                     ' to its binding. Before the template is applied there is no PART_Value, and
-                    ' the change has no effect.
+                    ' OnApplyTemplate applies the template instead.
                     txtValue.SetValue(Validation.ErrorTemplateProperty, DirectCast(e.NewValue, ControlTemplate))
 
                 Catch ex As Exception
@@ -628,6 +646,10 @@ Public Class DoubleUpDown
                     .MaximumValue = Maximum
                     .ValidatesOnTargetUpdated = True
                 End With
+                ' An ErrorTemplate set before the template existed is applied here.
+                If ErrorTemplate IsNot Nothing Then
+                    txtValue.SetValue(Validation.ErrorTemplateProperty, ErrorTemplate)
+                End If
                 ' Builds the binding only after both rules are configured, so the new binding
                 ' carries the current messages and limits.
                 RefreshBinding(txtValue)
@@ -691,8 +713,10 @@ Public Class DoubleUpDown
                     .RelativeSource = New RelativeSource(RelativeSourceMode.FindAncestor, GetType(DoubleUpDown), 1)
                     .Path = New PropertyPath("Value")
                     .Mode = BindingMode.TwoWay
-                    ' Commits typed text on the same trigger as the host's own binding on Value.
-                    .UpdateSourceTrigger = BindingOperations.GetBinding(Me, ValueProperty).UpdateSourceTrigger
+                    ' Commits typed text on the same trigger as the host's own binding on Value,
+                    ' if there is one. Otherwise the TextBox default applies.
+                    Dim valueBinding As Binding = BindingOperations.GetBinding(Me, ValueProperty)
+                    If valueBinding IsNot Nothing Then .UpdateSourceTrigger = valueBinding.UpdateSourceTrigger
                     .NotifyOnValidationError = True
 
                     ' If a Language is set, its specific culture parses and formats the text. For

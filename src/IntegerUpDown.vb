@@ -277,6 +277,34 @@ Public Class IntegerUpDown
         End Get
     End Property
 
+    ''' <summary>
+    ''' Registers the properties and routed events, gives the class its default style from
+    ''' Themes/Generic.xaml, binds the shared commands to their handlers, and hooks the base
+    ''' class's settings to this class's callbacks.
+    ''' </summary>
+    Shared Sub New()
+        MinimumProperty = DependencyProperty.Register("Minimum", GetType(Integer), GetType(IntegerUpDown), New PropertyMetadata(Integer.MinValue, New PropertyChangedCallback(AddressOf onMinimumChanged)), AddressOf ValidateValue)
+        MaximumProperty = DependencyProperty.Register("Maximum", GetType(Integer), GetType(IntegerUpDown), New PropertyMetadata(Integer.MaxValue, New PropertyChangedCallback(AddressOf onMaximumChanged)), AddressOf ValidateValue)
+        ValueProperty = DependencyProperty.Register("Value", GetType(Integer), GetType(IntegerUpDown), New PropertyMetadata(0, New PropertyChangedCallback(AddressOf onValueChanged)), AddressOf ValidateValue)
+        IncrementProperty = DependencyProperty.Register("Increment", GetType(Integer), GetType(IntegerUpDown), New PropertyMetadata(1, New PropertyChangedCallback(AddressOf onIncrementChanged)), AddressOf ValidateIncrementValue)
+
+        ValueChangedEvent = EventManager.RegisterRoutedEvent("ValueChanged", RoutingStrategy.Bubble, GetType(RoutedPropertyChangedEventHandler(Of Integer)), GetType(IntegerUpDown))
+        MinimumChangedEvent = EventManager.RegisterRoutedEvent("MinimumChanged", RoutingStrategy.Bubble, GetType(RoutedPropertyChangedEventHandler(Of Integer)), GetType(IntegerUpDown))
+        MaximumChangedEvent = EventManager.RegisterRoutedEvent("MaximumChanged", RoutingStrategy.Bubble, GetType(RoutedPropertyChangedEventHandler(Of Integer)), GetType(IntegerUpDown))
+
+        DefaultStyleKeyProperty.OverrideMetadata(GetType(IntegerUpDown), New FrameworkPropertyMetadata(GetType(IntegerUpDown)))
+
+        _cmdUp = New RoutedCommand("cmdUp", GetType(UpDownBase))
+        _cmdDown = New RoutedCommand("cmdDown", GetType(UpDownBase))
+        CommandManager.RegisterClassCommandBinding(GetType(IntegerUpDown), New CommandBinding(_cmdUp, AddressOf cmdUp_Executed, AddressOf cmdUp_CanExecute))
+        CommandManager.RegisterClassCommandBinding(GetType(IntegerUpDown), New CommandBinding(_cmdDown, AddressOf cmdDown_Executed, AddressOf cmdDown_CanExecute))
+
+        ValueFormatProperty.OverrideMetadata(GetType(IntegerUpDown), New FrameworkPropertyMetadata(AddressOf onValueFormatChanged))
+        ErrorTemplateProperty.OverrideMetadata(GetType(IntegerUpDown), New FrameworkPropertyMetadata(AddressOf onErrorTemplateChanged))
+        ErrorMessageOnIncorrectValueTypeProperty.OverrideMetadata(GetType(IntegerUpDown), New FrameworkPropertyMetadata(AddressOf ErrorMessageOnIncorrectValueTypeChanged))
+        ErrorMessageOnValueOutOfRangeProperty.OverrideMetadata(GetType(IntegerUpDown), New FrameworkPropertyMetadata(AddressOf ErrorMessageOnValueOutOfRangePropertyChanged))
+    End Sub
+
 #End Region
 
 #Region "Dependency Property Callbacks"
@@ -601,6 +629,9 @@ Public Class IntegerUpDown
                     .ValidatesOnTargetUpdated = True
                 End With
 
+                ' An ErrorTemplate set before the template existed is applied here.
+                If ErrorTemplate IsNot Nothing Then txtValue.SetValue(System.Windows.Controls.Validation.ErrorTemplateProperty, ErrorTemplate)
+
                 RefreshBinding(txtValue)
 
                 'Carefull-removing the TextChanged handler in case it has already been added once
@@ -660,10 +691,10 @@ Public Class IntegerUpDown
                     .RelativeSource = New RelativeSource(RelativeSourceMode.FindAncestor, GetType(IntegerUpDown), 1)
                     .Path = New PropertyPath("Value")
                     .Mode = BindingMode.TwoWay
-                    ' The TextBox binding copies its trigger from the binding on Value, so
-                    ' Value must itself be bound. When it is not, GetBinding returns Nothing,
-                    ' the exception is swallowed and the TextBox keeps its previous binding.
-                    .UpdateSourceTrigger = BindingOperations.GetBinding(Me, ValueProperty).UpdateSourceTrigger
+                    ' The TextBox binding copies its trigger from a binding on Value. When
+                    ' Value is not bound, the TextBox default applies.
+                    Dim outerBinding As Binding = BindingOperations.GetBinding(Me, ValueProperty)
+                    If outerBinding IsNot Nothing Then .UpdateSourceTrigger = outerBinding.UpdateSourceTrigger
                     .NotifyOnValidationError = True
 
                     ' An empty language tag falls back to the current culture.

@@ -170,6 +170,24 @@ Public Class LongUpDown
     End Property
     Private Shared _cmdDown As RoutedCommand
 
+    ''' <summary>
+    ''' Gives the class its default style from Themes/Generic.xaml, binds the shared commands to
+    ''' their handlers, and hooks the base class's settings to this class's callbacks.
+    ''' </summary>
+    Shared Sub New()
+        DefaultStyleKeyProperty.OverrideMetadata(GetType(LongUpDown), New FrameworkPropertyMetadata(GetType(LongUpDown)))
+
+        _cmdUp = New RoutedCommand("cmdUp", GetType(UpDownBase))
+        _cmdDown = New RoutedCommand("cmdDown", GetType(UpDownBase))
+        CommandManager.RegisterClassCommandBinding(GetType(LongUpDown), New CommandBinding(_cmdUp, AddressOf cmdUp_Executed, AddressOf cmdUp_CanExecute))
+        CommandManager.RegisterClassCommandBinding(GetType(LongUpDown), New CommandBinding(_cmdDown, AddressOf cmdDown_Executed, AddressOf cmdDown_CanExecute))
+
+        ValueFormatProperty.OverrideMetadata(GetType(LongUpDown), New FrameworkPropertyMetadata(AddressOf onValueFormatChanged))
+        ErrorTemplateProperty.OverrideMetadata(GetType(LongUpDown), New FrameworkPropertyMetadata(AddressOf onErrorTemplateChanged))
+        ErrorMessageOnIncorrectValueTypeProperty.OverrideMetadata(GetType(LongUpDown), New FrameworkPropertyMetadata(AddressOf ErrorMessageOnIncorrectValueTypeChanged))
+        ErrorMessageOnValueOutOfRangeProperty.OverrideMetadata(GetType(LongUpDown), New FrameworkPropertyMetadata(AddressOf ErrorMessageOnValueOutOfRangePropertyChanged))
+    End Sub
+
 #End Region
 
 #Region "Property Changed Callbacks"
@@ -534,6 +552,9 @@ Public Class LongUpDown
                     .ValidatesOnTargetUpdated = True
                 End With
 
+                ' An ErrorTemplate set before the template existed is applied here.
+                If Me.ErrorTemplate IsNot Nothing Then txtValue.SetValue(Validation.ErrorTemplateProperty, Me.ErrorTemplate)
+
                 RefreshBinding(txtValue)
 
                 'Hook an event handler onto the textbox to track if input is invalid
@@ -589,11 +610,10 @@ Public Class LongUpDown
                     .RelativeSource = New RelativeSource(RelativeSourceMode.FindAncestor, GetType(LongUpDown), 1)
                     .Path = New PropertyPath("Value")
                     .Mode = BindingMode.TwoWay
-                    ' Copies the trigger from the binding on this control's Value, so Value
-                    ' must itself be bound. Without a binding GetBinding returns Nothing, this
-                    ' line throws, and the Catch leaves the TextBox's existing binding
-                    ' unchanged.
-                    .UpdateSourceTrigger = BindingOperations.GetBinding(Me, LongUpDown.ValueProperty).UpdateSourceTrigger
+                    ' Copies the trigger from a binding on this control's Value. Without one,
+                    ' the TextBox default applies.
+                    Dim valueBinding As Binding = BindingOperations.GetBinding(Me, LongUpDown.ValueProperty)
+                    If valueBinding IsNot Nothing Then .UpdateSourceTrigger = valueBinding.UpdateSourceTrigger
                     .NotifyOnValidationError = True
                     ' An empty language tag falls back to the thread's current culture for
                     ' parsing and formatting.

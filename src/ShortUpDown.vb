@@ -52,6 +52,34 @@ Public Class ShortUpDown
 
 #End Region
 
+    ''' <summary>
+    ''' Registers the properties and routed events, gives the class its default style from
+    ''' Themes/Generic.xaml, binds the shared commands to their handlers, and hooks the base
+    ''' class's settings to this class's callbacks.
+    ''' </summary>
+    Shared Sub New()
+        MinimumProperty = DependencyProperty.Register("Minimum", GetType(Short), GetType(ShortUpDown), New PropertyMetadata(Short.MinValue, New PropertyChangedCallback(AddressOf onMinimumChanged)), AddressOf ValidateValue)
+        MaximumProperty = DependencyProperty.Register("Maximum", GetType(Short), GetType(ShortUpDown), New PropertyMetadata(Short.MaxValue, New PropertyChangedCallback(AddressOf onMaximumChanged)), AddressOf ValidateValue)
+        ValueProperty = DependencyProperty.Register("Value", GetType(Short), GetType(ShortUpDown), New PropertyMetadata(CShort(0), New PropertyChangedCallback(AddressOf onValueChanged)), AddressOf ValidateValue)
+        IncrementProperty = DependencyProperty.Register("Increment", GetType(Short), GetType(ShortUpDown), New PropertyMetadata(CShort(1), New PropertyChangedCallback(AddressOf onIncrementChanged)), AddressOf ValidateIncrementValue)
+
+        ValueChangedEvent = EventManager.RegisterRoutedEvent("ValueChanged", RoutingStrategy.Bubble, GetType(RoutedPropertyChangedEventHandler(Of Short)), GetType(ShortUpDown))
+        MinimumChangedEvent = EventManager.RegisterRoutedEvent("MinimumChanged", RoutingStrategy.Bubble, GetType(RoutedPropertyChangedEventHandler(Of Short)), GetType(ShortUpDown))
+        MaximumChangedEvent = EventManager.RegisterRoutedEvent("MaximumChanged", RoutingStrategy.Bubble, GetType(RoutedPropertyChangedEventHandler(Of Short)), GetType(ShortUpDown))
+
+        DefaultStyleKeyProperty.OverrideMetadata(GetType(ShortUpDown), New FrameworkPropertyMetadata(GetType(ShortUpDown)))
+
+        _cmdUp = New RoutedCommand("cmdUp", GetType(UpDownBase))
+        _cmdDown = New RoutedCommand("cmdDown", GetType(UpDownBase))
+        CommandManager.RegisterClassCommandBinding(GetType(ShortUpDown), New CommandBinding(_cmdUp, AddressOf cmdUp_Executed, AddressOf cmdUp_CanExecute))
+        CommandManager.RegisterClassCommandBinding(GetType(ShortUpDown), New CommandBinding(_cmdDown, AddressOf cmdDown_Executed, AddressOf cmdDown_CanExecute))
+
+        ValueFormatProperty.OverrideMetadata(GetType(ShortUpDown), New FrameworkPropertyMetadata(AddressOf onValueFormatChanged))
+        ErrorTemplateProperty.OverrideMetadata(GetType(ShortUpDown), New FrameworkPropertyMetadata(AddressOf onErrorTemplateChanged))
+        ErrorMessageOnIncorrectValueTypeProperty.OverrideMetadata(GetType(ShortUpDown), New FrameworkPropertyMetadata(AddressOf ErrorMessageOnIncorrectValueTypeChanged))
+        ErrorMessageOnValueOutOfRangeProperty.OverrideMetadata(GetType(ShortUpDown), New FrameworkPropertyMetadata(AddressOf ErrorMessageOnValueOutOfRangePropertyChanged))
+    End Sub
+
     Public Sub New()
         MyBase.New()
 
@@ -213,8 +241,8 @@ Public Class ShortUpDown
 #Region " ValueProperty "
 
     ''' <summary>
-    ''' This only takes effect once the template has supplied PART_Value. Before that, the
-    ''' change is dropped.
+    ''' This only takes effect once the template has supplied PART_Value. Before that,
+    ''' OnApplyTemplate applies the template instead.
     ''' </summary>
     Private Shared Sub onErrorTemplateChanged(ByVal sender As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
         Dim numUpDown As ShortUpDown = TryCast(sender, ShortUpDown)
@@ -598,6 +626,9 @@ Public Class ShortUpDown
                     .ValidatesOnTargetUpdated = True
                 End With
 
+                ' An ErrorTemplate set before the template existed is applied here.
+                If ErrorTemplate IsNot Nothing Then txtValue.SetValue(Validation.ErrorTemplateProperty, ErrorTemplate)
+
                 RefreshBinding(txtValue)
 
                 ' Removing the handler before adding it leaves only one handler when the
@@ -663,9 +694,10 @@ Public Class ShortUpDown
                     .RelativeSource = New RelativeSource(RelativeSourceMode.FindAncestor, GetType(ShortUpDown), 1)
                     .Path = New PropertyPath("Value")
                     .Mode = BindingMode.TwoWay
-                    ' The text box commits with the same trigger as the binding on this
-                    ' control's Value.
-                    .UpdateSourceTrigger = BindingOperations.GetBinding(Me, ValueProperty).UpdateSourceTrigger
+                    ' The text box commits with the same trigger as a binding on this
+                    ' control's Value. Without one, the TextBox default applies.
+                    Dim valueBinding As Binding = BindingOperations.GetBinding(Me, ValueProperty)
+                    If valueBinding IsNot Nothing Then .UpdateSourceTrigger = valueBinding.UpdateSourceTrigger
                     .NotifyOnValidationError = True
 
                     ' An empty language tag falls back to the current culture. Otherwise a

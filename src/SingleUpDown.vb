@@ -53,7 +53,7 @@ Public Class SingleUpDown
         DependencyProperty.Register("Value", GetType(Single), GetType(SingleUpDown), New PropertyMetadata(New PropertyChangedCallback(AddressOf onValueChanged)))
 
     Public Shared ReadOnly IncrementProperty As DependencyProperty = _
-        DependencyProperty.Register("Increment", GetType(Single), GetType(SingleUpDown), New PropertyMetadata(New PropertyChangedCallback(AddressOf onIncrementChanged)), AddressOf ValidateIncrementValue)
+        DependencyProperty.Register("Increment", GetType(Single), GetType(SingleUpDown), New PropertyMetadata(CSng(1), New PropertyChangedCallback(AddressOf onIncrementChanged)), AddressOf ValidateIncrementValue)
 
     Public Property Minimum As Single
         Get
@@ -176,6 +176,24 @@ Public Class SingleUpDown
             Return _cmdDown
         End Get
     End Property
+
+    ''' <summary>
+    ''' Gives the class its default style from Themes/Generic.xaml, binds the shared commands to
+    ''' their handlers, and hooks the base class's settings to this class's callbacks.
+    ''' </summary>
+    Shared Sub New()
+        DefaultStyleKeyProperty.OverrideMetadata(GetType(SingleUpDown), New FrameworkPropertyMetadata(GetType(SingleUpDown)))
+
+        _cmdUp = New RoutedCommand("cmdUp", GetType(UpDownBase))
+        _cmdDown = New RoutedCommand("cmdDown", GetType(UpDownBase))
+        CommandManager.RegisterClassCommandBinding(GetType(SingleUpDown), New CommandBinding(_cmdUp, AddressOf cmdUp_Executed, AddressOf cmdUp_CanExecute))
+        CommandManager.RegisterClassCommandBinding(GetType(SingleUpDown), New CommandBinding(_cmdDown, AddressOf cmdDown_Executed, AddressOf cmdDown_CanExecute))
+
+        ValueFormatProperty.OverrideMetadata(GetType(SingleUpDown), New FrameworkPropertyMetadata(AddressOf onValueFormatChanged))
+        ErrorTemplateProperty.OverrideMetadata(GetType(SingleUpDown), New FrameworkPropertyMetadata(AddressOf onErrorTemplateChanged))
+        ErrorMessageOnIncorrectValueTypeProperty.OverrideMetadata(GetType(SingleUpDown), New FrameworkPropertyMetadata(AddressOf ErrorMessageOnIncorrectValueTypeChanged))
+        ErrorMessageOnValueOutOfRangeProperty.OverrideMetadata(GetType(SingleUpDown), New FrameworkPropertyMetadata(AddressOf ErrorMessageOnValueOutOfRangePropertyChanged))
+    End Sub
 
 #End Region
 
@@ -581,6 +599,9 @@ Public Class SingleUpDown
                     .MaximumValue = Maximum
                     .ValidatesOnTargetUpdated = True
                 End With
+
+                ' An ErrorTemplate set before the template existed is applied here.
+                If Me.ErrorTemplate IsNot Nothing Then txtValue.SetValue(Validation.ErrorTemplateProperty, Me.ErrorTemplate)
 
                 RefreshBinding(txtValue)
 
