@@ -271,6 +271,22 @@ Public Class DatePickerUpDown
         End Get
     End Property
 
+    ''' <summary>
+    ''' Gives the class its default style from Themes/Generic.xaml, binds the shared commands to
+    ''' their handlers, and hooks the base class's settings to this class's callbacks.
+    ''' </summary>
+    Shared Sub New()
+        DefaultStyleKeyProperty.OverrideMetadata(GetType(DatePickerUpDown), New FrameworkPropertyMetadata(GetType(DatePickerUpDown)))
+
+        _cmdUp = New RoutedCommand("cmdUp", GetType(UpDownBase))
+        _cmdDown = New RoutedCommand("cmdDown", GetType(UpDownBase))
+        CommandManager.RegisterClassCommandBinding(GetType(DatePickerUpDown), New CommandBinding(_cmdUp, AddressOf cmdUp_Executed, AddressOf cmdUp_CanExecute))
+        CommandManager.RegisterClassCommandBinding(GetType(DatePickerUpDown), New CommandBinding(_cmdDown, AddressOf cmdDown_Executed, AddressOf cmdDown_CanExecute))
+
+        ErrorTemplateProperty.OverrideMetadata(GetType(DatePickerUpDown), New FrameworkPropertyMetadata(AddressOf onErrorTemplateChanged))
+        ErrorMessageOnValueOutOfRangeProperty.OverrideMetadata(GetType(DatePickerUpDown), New FrameworkPropertyMetadata(AddressOf ErrorMessageOnValueOutOfRangePropertyChanged))
+    End Sub
+
 
 #End Region
 
@@ -295,8 +311,8 @@ Public Class DatePickerUpDown
             Dim dateTMP As DatePicker = TryCast(dtp.GetTemplateChild("PART_DatePicker"), DatePicker)
             If dateTMP IsNot Nothing Then
                 Try
-                    ' Applies the error template to the inner picker. This only works once the
-                    ' template has been applied; a cast failure is ignored.
+                    ' Applies the error template to the inner picker once the template has been
+                    ' applied; before that, OnApplyTemplate applies it. A cast failure is ignored.
                     dateTMP.SetValue(Validation.ErrorTemplateProperty, CType(e.NewValue, ControlTemplate))
                 Catch ex As Exception
                 End Try
@@ -860,17 +876,19 @@ Public Class DatePickerUpDown
                 .ValidatesOnTargetUpdated = True
             End With
 
+            ' An ErrorTemplate set before the template existed is applied here.
+            If Me.ErrorTemplate IsNot Nothing Then dtTextElement.SetValue(Validation.ErrorTemplateProperty, Me.ErrorTemplate)
+
             Dim selectedDateBinding As New Binding
             With selectedDateBinding
                 .RelativeSource = New RelativeSource(RelativeSourceMode.TemplatedParent)
                 .Path = New PropertyPath("SelectedDate")
                 .Mode = BindingMode.TwoWay
-                If Me.GetValue(SelectedDateProperty) IsNot Nothing Then
-                    ' A boxed empty Nullable is Nothing, so this branch runs only when a date
-                    ' is set. The inner binding then reuses the update trigger of the binding
-                    ' placed on this control's SelectedDate. Otherwise the inner binding
-                    ' updates on lost focus.
-                    .UpdateSourceTrigger = System.Windows.Data.BindingOperations.GetBinding(Me, SelectedDateProperty).UpdateSourceTrigger
+                Dim outerBinding As Binding = System.Windows.Data.BindingOperations.GetBinding(Me, SelectedDateProperty)
+                If outerBinding IsNot Nothing Then
+                    ' The inner binding reuses the update trigger of a binding placed on this
+                    ' control's SelectedDate. Otherwise the inner binding updates on lost focus.
+                    .UpdateSourceTrigger = outerBinding.UpdateSourceTrigger
                 Else
                     .UpdateSourceTrigger = UpdateSourceTrigger.LostFocus
                 End If

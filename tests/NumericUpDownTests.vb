@@ -87,13 +87,6 @@ Public Class NumericUpDownTests
         Assert.False(CBool(box.HasError))
     End Sub
 
-    ''' <summary>
-    ''' Releases an arrow key over the element, as the keyboard would.
-    ''' </summary>
-    Private Shared Sub PressKey(target As UIElement, key As Key)
-        target.RaiseEvent(New KeyEventArgs(Keyboard.PrimaryDevice, PresentationSource.FromVisual(target), 0, key) With {.RoutedEvent = Keyboard.PreviewKeyUpEvent})
-    End Sub
-
 #End Region
 
     <Fact>

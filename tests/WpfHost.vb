@@ -51,6 +51,13 @@ Friend Module WpfHost
         Dispatcher.PushFrame(frame)
     End Sub
 
+    ''' <summary>
+    ''' Releases a key over the element, as the keyboard would.
+    ''' </summary>
+    Public Sub PressKey(target As UIElement, key As Input.Key)
+        target.RaiseEvent(New Input.KeyEventArgs(Input.Keyboard.PrimaryDevice, PresentationSource.FromVisual(target), 0, key) With {.RoutedEvent = Input.Keyboard.PreviewKeyUpEvent})
+    End Sub
+
     Public Function Part(Of TPart As FrameworkElement)(control As Control, name As String) As TPart
         Return DirectCast(control.Template.FindName(name, control), TPart)
     End Function
