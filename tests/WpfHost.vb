@@ -22,8 +22,9 @@ Friend Module WpfHost
         Dim failure As ExceptionDispatchInfo = Nothing
         Dim worker As New Thread(
             Sub()
-                Dim host As New Window With {.Width = 300, .Height = 100}
+                Dim host As Window = Nothing
                 Try
+                    host = New Window With {.Width = 300, .Height = 100}
                     Dim control As T = create()
                     host.Content = control
                     host.Show()
@@ -32,7 +33,7 @@ Friend Module WpfHost
                 Catch ex As Exception
                     failure = ExceptionDispatchInfo.Capture(ex)
                 Finally
-                    host.Close()
+                    If host IsNot Nothing Then host.Close()
                     Dispatcher.CurrentDispatcher.InvokeShutdown()
                 End Try
             End Sub)
