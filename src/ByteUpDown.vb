@@ -344,9 +344,10 @@ Public Class ByteUpDown
 
 					.GotoVisualState(VisualStatesEnum.FocusedState)
 
-					' An overflowing step throws here and the Catch swallows it, leaving Value
+					' Typed text committed above can already sit on Maximum, so the step is checked
+					' again. An overflowing step throws here and the Catch swallows it, leaving Value
 					' unchanged.
-					.Value += .Increment
+					If CByte(.Value + .Increment) <= .Maximum Then .Value += .Increment
 				End With
 			Catch
 			End Try
@@ -382,7 +383,7 @@ Public Class ByteUpDown
 
 					.GotoVisualState(VisualStatesEnum.FocusedState)
 
-					.Value -= .Increment
+					If CByte(.Value - .Increment) >= .Minimum Then .Value -= .Increment
 
 				End With
 			Catch
@@ -565,9 +566,9 @@ Public Class ByteUpDown
 					End If
 					.NotifyOnValidationError = True
 
-					' With no language tag set on the control, parsing and formatting use the
-					' thread's current culture.
-					If uiLang.ToString.Length > 0 Then
+					' With no language tag set on the control or above it, parsing and formatting use
+					' the thread's current culture; WPF's own default Language, en-US, is not a set tag.
+					If uiLang.ToString.Length > 0 AndAlso DependencyPropertyHelper.GetValueSource(Me, LanguageProperty).BaseValueSource <> BaseValueSource.Default Then
 						.ConverterCulture = uiLang.GetSpecificCulture
 					Else
 						.ConverterCulture = New CultureInfo(CultureInfo.CurrentCulture.Name)

@@ -1043,9 +1043,9 @@ Public Class DatePickerUpDown
             Case IncrementTypeEnum.Years
                 Return selectedDateValue.AddYears(increment)
             Case Else
-                ' Values outside the three members step by days. The IncrementType validator
-                ' lets any integer through, so this branch can be reached.
-                Return Me.SelectedDate.Value.AddDays(increment)
+                ' Values outside the three members step by days from the given date. The
+                ' IncrementType validator lets any integer through, so this branch can be reached.
+                Return selectedDateValue.AddDays(increment)
         End Select
     End Function
 

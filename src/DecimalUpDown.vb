@@ -255,8 +255,9 @@ Public Class DecimalUpDown
                     End If
                     .GotoVisualState(VisualStatesEnum.FocusedState)
                     ' Any exception here, including a text box with no binding, is swallowed
-                    ' and no step happens.
-                    .Value += .Increment
+                    ' and no step happens. Typed text committed above can already sit on
+                    ' Maximum, so the step is checked again.
+                    If .Value + .Increment <= .Maximum Then .Value += .Increment
                 End With
             Catch
             End Try
@@ -287,7 +288,7 @@ Public Class DecimalUpDown
                         txtValue.GetBindingExpression(TextBox.TextProperty).UpdateSource()
                     End If
                     .GotoVisualState(VisualStatesEnum.FocusedState)
-                    .Value -= .Increment
+                    If .Value - .Increment >= .Minimum Then .Value -= .Increment
                 End With
             Catch
 
@@ -482,9 +483,10 @@ Public Class DecimalUpDown
                     If valueBinding Is Nothing = False Then .UpdateSourceTrigger = valueBinding.UpdateSourceTrigger
                     .NotifyOnValidationError = True
 
-                    ' An empty language tag falls back to the current culture. Example:
+                    ' An empty language tag, or none set on the control or above it, falls back
+                    ' to the current culture. Example:
                     ' "de-DE" shows 1.5 as "1,5" and parses "1,5" back.
-                    If _language.ToString.Length > 0 Then
+                    If _language.ToString.Length > 0 AndAlso DependencyPropertyHelper.GetValueSource(Me, LanguageProperty).BaseValueSource <> BaseValueSource.Default Then
                         .ConverterCulture = _language.GetSpecificCulture
                     Else
                         .ConverterCulture = New CultureInfo(CultureInfo.CurrentCulture.Name)

@@ -482,8 +482,9 @@ Public Class DoubleUpDown
                     ' taken focus.
                     .GotoVisualState(VisualStatesEnum.FocusedState)
                     ' The setter runs onValueChanged, which updates the flags and raises
-                    ' ValueChanged.
-                    .Value += .Increment
+                    ' ValueChanged. Typed text committed above can already sit on Maximum, so
+                    ' the step is checked again.
+                    If .Value + .Increment <= .Maximum Then .Value += .Increment
                 End With
             Catch ex As Exception
             End Try
@@ -519,7 +520,7 @@ Public Class DoubleUpDown
                     .GotoVisualState(VisualStatesEnum.FocusedState)
                     ' The setter runs onValueChanged, which updates the flags and raises
                     ' ValueChanged.
-                    .Value -= .Increment
+                    If .Value - .Increment >= .Minimum Then .Value -= .Increment
                 End With
 
             Catch ex As Exception
@@ -719,10 +720,10 @@ Public Class DoubleUpDown
                     If valueBinding IsNot Nothing Then .UpdateSourceTrigger = valueBinding.UpdateSourceTrigger
                     .NotifyOnValidationError = True
 
-                    ' If a Language is set, its specific culture parses and formats the text. For
-                    ' example, "de-DE" reads "1,5" as 1.5. If no Language is set, the current
-                    ' culture is used.
-                    If xmlLanguage.ToString().Length > 0 Then
+                    ' If a Language is set on the control or above it, its specific culture parses
+                    ' and formats the text. For example, "de-DE" reads "1,5" as 1.5. If no
+                    ' Language is set (WPF's default is en-US), the current culture is used.
+                    If xmlLanguage.ToString().Length > 0 AndAlso DependencyPropertyHelper.GetValueSource(Me, LanguageProperty).BaseValueSource <> BaseValueSource.Default Then
                         .ConverterCulture = xmlLanguage.GetSpecificCulture()
                     Else
                         .ConverterCulture = New System.Globalization.CultureInfo(System.Globalization.CultureInfo.CurrentCulture.Name)

@@ -431,7 +431,7 @@ Public Class IntegerUpDown
                     .GotoVisualState(VisualStatesEnum.FocusedState)
 
                     'Note: make sure NOT to bypass Maximum value (if Maximum is defined) 
-                    .Value += .Increment
+                    If .Value + .Increment <= .Maximum Then .Value += .Increment
                 End With
             Catch
             End Try
@@ -473,7 +473,7 @@ Public Class IntegerUpDown
                     .GotoVisualState(VisualStatesEnum.FocusedState)
 
                     'Note: make sure NOT to go below Minimum value (if Minimum is defined) 
-                    .Value -= .Increment
+                    If .Value - .Increment >= .Minimum Then .Value -= .Increment
                 End With
 
             Catch
@@ -697,10 +697,10 @@ Public Class IntegerUpDown
                     If outerBinding IsNot Nothing Then .UpdateSourceTrigger = outerBinding.UpdateSourceTrigger
                     .NotifyOnValidationError = True
 
-                    ' An empty language tag falls back to the current culture.
-                    ' GetSpecificCulture turns a neutral tag into a specific one, for example
-                    ' "de" into "de-DE".
-                    If lang.ToString.Length > 0 Then
+                    ' An empty language tag, or none set on the control or above it, falls back
+                    ' to the current culture. GetSpecificCulture turns a neutral tag into a
+                    ' specific one, for example "de" into "de-DE".
+                    If lang.ToString.Length > 0 AndAlso DependencyPropertyHelper.GetValueSource(Me, LanguageProperty).BaseValueSource <> BaseValueSource.Default Then
                         .ConverterCulture = lang.GetSpecificCulture
                     Else
                         .ConverterCulture = New CultureInfo(CultureInfo.CurrentCulture.Name)

@@ -387,9 +387,10 @@ Public Class LongUpDown
 
                     ' The step comes last so that a failure above leaves Value unchanged. A
                     ' missing binding expression throws before this line and the Catch
-                    ' swallows it. An overflowing sum also throws here and leaves Value as it
-                    ' was.
-                    .Value += .Increment
+                    ' swallows it. Typed text committed above can already sit on Maximum, so
+                    ' the step is checked again. An overflowing sum also throws here and
+                    ' leaves Value as it was.
+                    If .Value + .Increment <= .Maximum Then .Value += .Increment
                 End With
             Catch
             End Try
@@ -424,7 +425,7 @@ Public Class LongUpDown
 
                     .GotoVisualState(VisualStatesEnum.FocusedState)
 
-                    .Value -= .Increment
+                    If .Value - .Increment >= .Minimum Then .Value -= .Increment
                 End With
             Catch
             End Try
@@ -615,9 +616,9 @@ Public Class LongUpDown
                     Dim valueBinding As Binding = BindingOperations.GetBinding(Me, LongUpDown.ValueProperty)
                     If valueBinding IsNot Nothing Then .UpdateSourceTrigger = valueBinding.UpdateSourceTrigger
                     .NotifyOnValidationError = True
-                    ' An empty language tag falls back to the thread's current culture for
-                    ' parsing and formatting.
-                    If lang.ToString.Length > 0 Then
+                    ' An empty language tag, or none set on the control or above it, falls back
+                    ' to the thread's current culture for parsing and formatting.
+                    If lang.ToString.Length > 0 AndAlso DependencyPropertyHelper.GetValueSource(Me, LanguageProperty).BaseValueSource <> BaseValueSource.Default Then
                         .ConverterCulture = lang.GetSpecificCulture
                     Else
                         .ConverterCulture = New CultureInfo(CultureInfo.CurrentCulture.Name)

@@ -433,9 +433,10 @@ Public Class ShortUpDown
                     End If
 
                     .GotoVisualState(VisualStatesEnum.FocusedState)
-                    ' If the sum overflows, the Catch swallows the exception and Value keeps
-                    ' its old number.
-                    numUpDown.Value += .Increment
+                    ' Typed text committed above can already sit on Maximum, so the step is
+                    ' checked again. If the sum overflows, the Catch swallows the exception and
+                    ' Value keeps its old number.
+                    If CShort(.Value + .Increment) <= .Maximum Then numUpDown.Value += .Increment
                 End With
             Catch
 
@@ -478,7 +479,7 @@ Public Class ShortUpDown
                     End If
 
                     .GotoVisualState(VisualStatesEnum.FocusedState)
-                    numUpDown.Value -= .Increment
+                    If CShort(.Value - .Increment) >= .Minimum Then numUpDown.Value -= .Increment
                 End With
             Catch
             End Try
@@ -700,10 +701,11 @@ Public Class ShortUpDown
                     If valueBinding IsNot Nothing Then .UpdateSourceTrigger = valueBinding.UpdateSourceTrigger
                     .NotifyOnValidationError = True
 
-                    ' An empty language tag falls back to the current culture. Otherwise a
-                    ' neutral tag becomes a specific culture, for example "de" becomes de-DE,
-                    ' so number parsing and StringFormat follow the control's Language.
-                    If lan.ToString.Length > 0 Then
+                    ' An empty language tag, or none set on the control or above it, falls back to
+                    ' the current culture. Otherwise a neutral tag becomes a specific culture,
+                    ' for example "de" becomes de-DE, so number parsing and StringFormat follow
+                    ' the control's Language.
+                    If lan.ToString.Length > 0 AndAlso DependencyPropertyHelper.GetValueSource(Me, LanguageProperty).BaseValueSource <> BaseValueSource.Default Then
                         .ConverterCulture = lan.GetSpecificCulture
                     Else
                         .ConverterCulture = New CultureInfo(CultureInfo.CurrentCulture.Name)

@@ -416,7 +416,9 @@ Public Class SingleUpDown
                     .GotoVisualState(VisualStatesEnum.FocusedState)
                     ' Assigning Value runs onValueChanged, which updates the flags and raises
                     ' ValueChanged. Any exception is swallowed and Value keeps its old value.
-                    .Value = .Value + .Increment
+                    ' Typed text committed above can already sit on Maximum, so the step is
+                    ' checked again.
+                    If .Value + .Increment <= .Maximum Then .Value = .Value + .Increment
                 End With
             Catch
             End Try
@@ -451,7 +453,7 @@ Public Class SingleUpDown
                         text.GetBindingExpression(TextBox.TextProperty).UpdateSource()
                     End If
                     .GotoVisualState(VisualStatesEnum.FocusedState)
-                    .Value = .Value - .Increment
+                    If .Value - .Increment >= .Minimum Then .Value = .Value - .Increment
                 End With
             Catch
             End Try
@@ -618,7 +620,8 @@ Public Class SingleUpDown
         Dim CurrentValue = Me.Value
         If CurrentValue = Me.Minimum Then
             Me.SetValue(UpDownBase.IsMinimumPropertyKey, CBool("True"))
-        ElseIf CurrentValue = Me.Maximum Then
+        End If
+        If CurrentValue = Me.Maximum Then
             Me.SetValue(UpDownBase.IsMaximumPropertyKey, CBool("True"))
         End If
 
@@ -669,9 +672,9 @@ Public Class SingleUpDown
                     Dim valueBinding As Binding = System.Windows.Data.BindingOperations.GetBinding(Me, SingleUpDown.ValueProperty)
                     If valueBinding IsNot Nothing Then .UpdateSourceTrigger = valueBinding.UpdateSourceTrigger
                     .NotifyOnValidationError = True
-                    ' An empty language tag gives no culture to use, so the current culture is
-                    ' used instead.
-                    If Valueculture.ToString.Length > 0 Then
+                    ' An empty language tag, or none set on the control or above it, gives no
+                    ' culture to use, so the current culture is used instead.
+                    If Valueculture.ToString.Length > 0 AndAlso DependencyPropertyHelper.GetValueSource(Me, LanguageProperty).BaseValueSource <> BaseValueSource.Default Then
                         .ConverterCulture = Valueculture.GetSpecificCulture
                     Else
                         .ConverterCulture = New System.Globalization.CultureInfo(System.Globalization.CultureInfo.CurrentCulture.Name)

@@ -53,13 +53,13 @@ Public Class NumericValidationRule : Inherits ValidationRule
             ' The parsed number is discarded; only whether Parse throws matters.
             Try
                 Select Case NumericType
-                    Case NumericTypes.ByteType : Byte.Parse(value, NumberStyles.Any)
-                    Case NumericTypes.ShortType : Short.Parse(value, NumberStyles.Any)
-                    Case NumericTypes.IntegerType : Integer.Parse(value, NumberStyles.Any)
-                    Case NumericTypes.LongType : Long.Parse(value, NumberStyles.Any)
-                    Case NumericTypes.SingleType : Single.Parse(value, NumberStyles.Any)
-                    Case NumericTypes.DoubleType : Double.Parse(value, NumberStyles.Any)
-                    Case NumericTypes.DecimalType : Decimal.Parse(value, NumberStyles.Any)
+                    Case NumericTypes.ByteType : Byte.Parse(value, NumberStyles.Any, cultureInfo)
+                    Case NumericTypes.ShortType : Short.Parse(value, NumberStyles.Any, cultureInfo)
+                    Case NumericTypes.IntegerType : Integer.Parse(value, NumberStyles.Any, cultureInfo)
+                    Case NumericTypes.LongType : Long.Parse(value, NumberStyles.Any, cultureInfo)
+                    Case NumericTypes.SingleType : Single.Parse(value, NumberStyles.Any, cultureInfo)
+                    Case NumericTypes.DoubleType : Double.Parse(value, NumberStyles.Any, cultureInfo)
+                    Case NumericTypes.DecimalType : Decimal.Parse(value, NumberStyles.Any, cultureInfo)
                 End Select
                 ' This line is reached only when the Parse call above did not throw.
                 result = True
@@ -172,27 +172,27 @@ Public Class NumericRangeValidationRule : Inherits ValidationRule
                     Case NumericTypes.ByteType
                         ' NumberStyles.Any also accepts a currency symbol, group separators,
                         ' an exponent, parentheses for negatives, and surrounding whitespace.
-                        Dim byteValue As Byte = Byte.Parse(value, NumberStyles.Any)
+                        Dim byteValue As Byte = Byte.Parse(value, NumberStyles.Any, cultureInfo)
                         ' Both bounds are inclusive: with the defaults 0 and 100, "100" passes
                         ' and "101" fails. And evaluates both comparisons.
                         result = ((byteValue >= MinimumValue) And (byteValue <= MaximumValue))
                     Case NumericTypes.ShortType
-                        Dim shortValue As Short = Short.Parse(value, NumberStyles.Any)
+                        Dim shortValue As Short = Short.Parse(value, NumberStyles.Any, cultureInfo)
                         result = ((shortValue >= MinimumValue) And (shortValue <= MaximumValue))
                     Case NumericTypes.IntegerType
-                        Dim integerValue As Integer = Integer.Parse(value, NumberStyles.Any)
+                        Dim integerValue As Integer = Integer.Parse(value, NumberStyles.Any, cultureInfo)
                         result = ((integerValue >= MinimumValue) And (integerValue <= MaximumValue))
                     Case NumericTypes.LongType
-                        Dim longValue As Long = Long.Parse(value, NumberStyles.Any)
+                        Dim longValue As Long = Long.Parse(value, NumberStyles.Any, cultureInfo)
                         result = ((longValue >= MinimumValue) And (longValue <= MaximumValue))
                     Case NumericTypes.SingleType
-                        Dim singleValue As Single = Single.Parse(value, NumberStyles.Any)
+                        Dim singleValue As Single = Single.Parse(value, NumberStyles.Any, cultureInfo)
                         result = ((singleValue >= MinimumValue) And (singleValue <= MaximumValue))
                     Case NumericTypes.DoubleType
-                        Dim doubleValue As Double = Double.Parse(value, NumberStyles.Any)
+                        Dim doubleValue As Double = Double.Parse(value, NumberStyles.Any, cultureInfo)
                         result = ((doubleValue >= MinimumValue) And (doubleValue <= MaximumValue))
                     Case NumericTypes.DecimalType
-                        Dim decimalValue As Decimal = Decimal.Parse(value, NumberStyles.Any)
+                        Dim decimalValue As Decimal = Decimal.Parse(value, NumberStyles.Any, cultureInfo)
                         result = ((decimalValue >= MinimumValue) And (decimalValue <= MaximumValue))
 
                 End Select

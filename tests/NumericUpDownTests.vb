@@ -1,3 +1,5 @@
+Imports System.Globalization
+Imports System.Threading
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Controls.Primitives
@@ -12,54 +14,56 @@ Public Class NumericUpDownTests
 
     <Fact>
     Public Sub ByteUpDown_StepsWithinItsBoundsAndFlagsTypedErrors()
-        InWindow(Function() New ByteUpDown With {.Minimum = 0, .Maximum = 10, .Increment = 4},
+        InWindow(Function() New ByteUpDown With {.Minimum = 0, .Maximum = 10, .Increment = 4, .ErrorTemplate = New ControlTemplate()},
                  Sub(box) CheckStepsAndTyping(box, ByteUpDown.cmdUp, ByteUpDown.cmdDown))
     End Sub
 
     <Fact>
     Public Sub ShortUpDown_StepsWithinItsBoundsAndFlagsTypedErrors()
-        InWindow(Function() New ShortUpDown With {.Minimum = 0, .Maximum = 10, .Increment = 4},
+        InWindow(Function() New ShortUpDown With {.Minimum = 0, .Maximum = 10, .Increment = 4, .ErrorTemplate = New ControlTemplate()},
                  Sub(box) CheckStepsAndTyping(box, ShortUpDown.cmdUp, ShortUpDown.cmdDown))
     End Sub
 
     <Fact>
     Public Sub IntegerUpDown_StepsWithinItsBoundsAndFlagsTypedErrors()
-        InWindow(Function() New IntegerUpDown With {.Minimum = 0, .Maximum = 10, .Increment = 4},
+        InWindow(Function() New IntegerUpDown With {.Minimum = 0, .Maximum = 10, .Increment = 4, .ErrorTemplate = New ControlTemplate()},
                  Sub(box) CheckStepsAndTyping(box, IntegerUpDown.cmdUp, IntegerUpDown.cmdDown))
     End Sub
 
     <Fact>
     Public Sub LongUpDown_StepsWithinItsBoundsAndFlagsTypedErrors()
-        InWindow(Function() New LongUpDown With {.Minimum = 0, .Maximum = 10, .Increment = 4},
+        InWindow(Function() New LongUpDown With {.Minimum = 0, .Maximum = 10, .Increment = 4, .ErrorTemplate = New ControlTemplate()},
                  Sub(box) CheckStepsAndTyping(box, LongUpDown.cmdUp, LongUpDown.cmdDown))
     End Sub
 
     <Fact>
     Public Sub SingleUpDown_StepsWithinItsBoundsAndFlagsTypedErrors()
-        InWindow(Function() New SingleUpDown With {.Minimum = 0, .Maximum = 10, .Increment = 4},
+        InWindow(Function() New SingleUpDown With {.Minimum = 0, .Maximum = 10, .Increment = 4, .ErrorTemplate = New ControlTemplate()},
                  Sub(box) CheckStepsAndTyping(box, SingleUpDown.cmdUp, SingleUpDown.cmdDown))
     End Sub
 
     <Fact>
     Public Sub DoubleUpDown_StepsWithinItsBoundsAndFlagsTypedErrors()
-        InWindow(Function() New DoubleUpDown With {.Minimum = 0, .Maximum = 10, .Increment = 4},
+        InWindow(Function() New DoubleUpDown With {.Minimum = 0, .Maximum = 10, .Increment = 4, .ErrorTemplate = New ControlTemplate()},
                  Sub(box) CheckStepsAndTyping(box, DoubleUpDown.cmdUp, DoubleUpDown.cmdDown))
     End Sub
 
     <Fact>
     Public Sub DecimalUpDown_StepsWithinItsBoundsAndFlagsTypedErrors()
-        InWindow(Function() New DecimalUpDown With {.Minimum = 0, .Maximum = 10, .Increment = 4},
+        InWindow(Function() New DecimalUpDown With {.Minimum = 0, .Maximum = 10, .Increment = 4, .ErrorTemplate = New ControlTemplate()},
                  Sub(box) CheckStepsAndTyping(box, DecimalUpDown.cmdUp, DecimalUpDown.cmdDown))
     End Sub
 
     ''' <summary>
     ''' With Minimum 0, Maximum 10 and Increment 4, steps up from 0 by arrow key and button
-    ''' command, then down, and types into PART_Value. The control is late bound, so the one
-    ''' check serves all seven value types.
+    ''' command, then down, and types into PART_Value. The ErrorTemplate set before the template
+    ''' existed must reach PART_Value. The control is late bound, so the one check serves all
+    ''' seven value types.
     ''' </summary>
     Private Shared Sub CheckStepsAndTyping(box As Object, up As RoutedCommand, down As RoutedCommand)
         Dim txt As TextBox = Part(Of TextBox)(box, "PART_Value")
         Assert.Equal("0", txt.Text)
+        Assert.Same(box.ErrorTemplate, Validation.GetErrorTemplate(txt))
         Assert.False(down.CanExecute(Nothing, box))
 
         PressKey(txt, Key.Up)
@@ -87,7 +91,57 @@ Public Class NumericUpDownTests
         Assert.False(CBool(box.HasError))
     End Sub
 
+    ''' <summary>
+    ''' With Value bound, typed text waits for lost focus; the arrow key commits it and must not
+    ''' then step past the bound that the text already reached.
+    ''' </summary>
+    <Theory>
+    <InlineData(GetType(ByteUpDown))>
+    <InlineData(GetType(ShortUpDown))>
+    <InlineData(GetType(IntegerUpDown))>
+    <InlineData(GetType(LongUpDown))>
+    <InlineData(GetType(SingleUpDown))>
+    <InlineData(GetType(DoubleUpDown))>
+    <InlineData(GetType(DecimalUpDown))>
+    Public Sub BoundValue_ArrowKeyAfterTypingABoundStepsNoFurther(controlType As Type)
+        InWindow(Function()
+                     Dim box As Object = Activator.CreateInstance(controlType)
+                     box.Minimum = 3
+                     box.Maximum = 10
+                     box.Increment = 2
+                     box.Value = 6
+                     Dim valueProperty As DependencyProperty = controlType.GetField("ValueProperty").GetValue(Nothing)
+                     DirectCast(box, Control).SetBinding(valueProperty, New Binding("Tag") With {.Source = New FrameworkElement With {.Tag = box.Value}, .Mode = BindingMode.TwoWay})
+                     Return DirectCast(box, Control)
+                 End Function,
+                 Sub(control)
+                     Dim box As Object = control
+                     Dim txt As TextBox = Part(Of TextBox)(control, "PART_Value")
+                     txt.Text = "10"
+                     PressKey(txt, Key.Up)
+                     Assert.Equal(10D, CDec(box.Value))
+                     txt.Text = "3"
+                     PressKey(txt, Key.Down)
+                     Assert.Equal(3D, CDec(box.Value))
+                 End Sub)
+    End Sub
+
 #End Region
+
+    <Fact>
+    Public Sub NoLanguageSet_ShowsAndReadsNumbersInTheCurrentCulture()
+        InWindow(Function()
+                     Thread.CurrentThread.CurrentCulture = New CultureInfo("de-DE")
+                     Return New DoubleUpDown With {.Value = 1.5}
+                 End Function,
+                 Sub(box)
+                     Dim txt As TextBox = Part(Of TextBox)(box, "PART_Value")
+                     Assert.Equal("1,5", txt.Text)
+                     txt.Text = "2,25"
+                     txt.GetBindingExpression(TextBox.TextProperty).UpdateSource()
+                     Assert.Equal(2.25, box.Value)
+                 End Sub)
+    End Sub
 
     <Fact>
     Public Sub ValueChanged_BubblesWithOldAndNewValues()
@@ -120,7 +174,7 @@ Public Class NumericUpDownTests
 
     <Fact>
     Public Sub ValueFormat_SetLaterReformatsTheShownText()
-        InWindow(Function() New DoubleUpDown With {.Value = 1.5},
+        InWindow(Function() New DoubleUpDown With {.Value = 1.5, .Language = Markup.XmlLanguage.GetLanguage("en-US")},
                  Sub(box)
                      box.ValueFormat = "F2"
                      Assert.Equal("1.50", Part(Of TextBox)(box, "PART_Value").Text)
