@@ -339,8 +339,8 @@ Public Class IntegerUpDown
         Dim localNud As IntegerUpDown = TryCast(sender, IntegerUpDown)
 
         If localNud IsNot Nothing Then
-            ' Before the template is applied PART_Value is not found, and the new error
-            ' template is dropped. OnApplyTemplate does not set it later.
+            ' Before the template is applied PART_Value is not found; OnApplyTemplate then
+            ' applies the current ErrorTemplate.
             Dim txtValue As TextBox = TryCast(localNud.GetTemplateChild("PART_Value"), TextBox)
 
             If txtValue IsNot Nothing Then
