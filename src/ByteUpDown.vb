@@ -519,10 +519,10 @@ Public Class ByteUpDown
 		' Flags are only raised here, not cleared; onValueChanged keeps them current afterwards.
 		Select Case Value
 			Case Minimum
-				SetValue(IsMinimumPropertyKey, CBool("True"))
+				SetValue(IsMinimumPropertyKey, True)
 				Exit Select
 			Case Maximum
-				SetValue(IsMaximumPropertyKey, CBool("True"))
+				SetValue(IsMaximumPropertyKey, True)
 				Exit Select
 		End Select
 

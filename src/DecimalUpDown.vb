@@ -432,9 +432,9 @@ Public Class DecimalUpDown
         With Me
             Select Case .Value
                 Case .Minimum
-                    .SetValue(IsMinimumPropertyKey, CBool("True"))
+                    .SetValue(IsMinimumPropertyKey, True)
                 Case .Maximum
-                    .SetValue(IsMaximumPropertyKey, CBool("True"))
+                    .SetValue(IsMaximumPropertyKey, True)
             End Select
         End With
 

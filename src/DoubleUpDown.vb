@@ -669,9 +669,9 @@ Public Class DoubleUpDown
         ' Only the first matching case runs.
         Select Case Value
             Case Minimum
-                SetValue(IsMinimumPropertyKey, CBool("True"))
+                SetValue(IsMinimumPropertyKey, True)
             Case Maximum
-                SetValue(IsMaximumPropertyKey, CBool("True"))
+                SetValue(IsMaximumPropertyKey, True)
         End Select
 
         Dim cmdUpButton As RepeatButton = TryCast(GetTemplateChild("PART_IncrementUp"), RepeatButton)

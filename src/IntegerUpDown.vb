@@ -650,9 +650,9 @@ Public Class IntegerUpDown
         ' Maximum = Value only IsMinimum is set.
         Select Case Value
             Case Minimum
-                MyBase.SetValue(UpDownBase.IsMinimumPropertyKey, CBool("True"))
+                MyBase.SetValue(UpDownBase.IsMinimumPropertyKey, True)
             Case Maximum
-                MyBase.SetValue(UpDownBase.IsMaximumPropertyKey, CBool("True"))
+                MyBase.SetValue(UpDownBase.IsMaximumPropertyKey, True)
             Case Else
 
         End Select

@@ -570,9 +570,9 @@ Public Class LongUpDown
         ' When Minimum = Maximum = Value, only IsMinimum is set by this block.
         Select Case Me.Value
             Case Me.Minimum
-                Me.SetValue(LongUpDown.IsMinimumPropertyKey, CBool("True"))
+                Me.SetValue(LongUpDown.IsMinimumPropertyKey, True)
             Case Me.Maximum
-                Me.SetValue(LongUpDown.IsMaximumPropertyKey, CBool("True"))
+                Me.SetValue(LongUpDown.IsMaximumPropertyKey, True)
         End Select
 
         ' The buttons route through the shared commands, so their enabled state follows the

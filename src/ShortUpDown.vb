@@ -645,10 +645,9 @@ Public Class ShortUpDown
         ' wins and only IsMinimum is set here.
         Select Case Value
             Case Minimum
-                ' CType("True", Boolean) gives True.
-                SetValue(IsMinimumPropertyKey, CType("True", Boolean))
+                SetValue(IsMinimumPropertyKey, True)
             Case Maximum
-                SetValue(IsMaximumPropertyKey, CType("True", Boolean))
+                SetValue(IsMaximumPropertyKey, True)
         End Select
 
         'Now check to see if the increment/decrement properties

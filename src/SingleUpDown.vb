@@ -619,10 +619,10 @@ Public Class SingleUpDown
 
         Dim CurrentValue = Me.Value
         If CurrentValue = Me.Minimum Then
-            Me.SetValue(UpDownBase.IsMinimumPropertyKey, CBool("True"))
+            Me.SetValue(UpDownBase.IsMinimumPropertyKey, True)
         End If
         If CurrentValue = Me.Maximum Then
-            Me.SetValue(UpDownBase.IsMaximumPropertyKey, CBool("True"))
+            Me.SetValue(UpDownBase.IsMaximumPropertyKey, True)
         End If
 
 #Region " PART_IncrementUp "

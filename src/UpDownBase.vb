@@ -137,7 +137,7 @@ Public Class UpDownBase
     ''' </summary>
     Protected Friend Shared ReadOnly HasErrorPropertyKey As DependencyPropertyKey = _
         DependencyProperty.RegisterReadOnly("HasError", GetType(Boolean), GetType(UpDownBase), _
-                                            New FrameworkPropertyMetadata(CBool("False")))
+                                            New FrameworkPropertyMetadata(False))
 
     ''' <summary>
     ''' Indicates input data is incorrectly
@@ -161,7 +161,7 @@ Public Class UpDownBase
     ''' </summary>
     Protected Friend Shared ReadOnly IsMinimumPropertyKey As DependencyPropertyKey = _
        DependencyProperty.RegisterReadOnly("IsMinimum", GetType(Boolean), GetType(UpDownBase), _
-                                           New FrameworkPropertyMetadata(CBool("False")))
+                                           New FrameworkPropertyMetadata(False))
 
     ''' <summary>
     ''' Indicates current value is minimum
@@ -184,7 +184,7 @@ Public Class UpDownBase
     ''' </summary>
     Protected Friend Shared ReadOnly IsMaximumPropertyKey As DependencyPropertyKey = _
        DependencyProperty.RegisterReadOnly("IsMaximum", GetType(Boolean), GetType(UpDownBase), _
-                                           New FrameworkPropertyMetadata(CBool("False")))
+                                           New FrameworkPropertyMetadata(False))
 
     ''' <summary>
     ''' Indicates current value is maximum
