@@ -164,24 +164,20 @@ Public Class ByteUpDown
 
 	Private Shared Sub ErrorMessageOnIncorrectValueTypeChanged(sender As DependencyObject, e As DependencyPropertyChangedEventArgs)
 		Dim numUpDown As ByteUpDown = TryCast(sender, ByteUpDown)
-		Dim newErrorMessage As String
 		If numUpDown IsNot Nothing Then
 			Try
 				' If the new value is not convertible to a string, the Catch keeps the previous
 				' message.
-				newErrorMessage = CStr(e.NewValue)
-				numUpDown.byteValidationRule.ErrorMessage = newErrorMessage
+				numUpDown.byteValidationRule.ErrorMessage = CStr(e.NewValue)
 			Catch
 			End Try
 		End If
 	End Sub
 	Private Shared Sub ErrorMessageOnValueOutOfRangePropertyChanged(sender As DependencyObject, e As DependencyPropertyChangedEventArgs)
 		Dim numUpDown As ByteUpDown = TryCast(sender, ByteUpDown)
-		Dim newErrorMessage As String
 		If numUpDown IsNot Nothing Then
 			Try
-				newErrorMessage = CStr(e.NewValue)
-				numUpDown.rangeValidationRule.ErrorMessage = newErrorMessage
+				numUpDown.rangeValidationRule.ErrorMessage = CStr(e.NewValue)
 			Catch
 			End Try
 		End If
@@ -321,7 +317,7 @@ Public Class ByteUpDown
 				' rather than wrapping round.
 				e.CanExecute = numUpDown.IsEnabled _
 					AndAlso (Not numUpDown.IsMaximum) _
-					AndAlso ((CByte(numUpDown.Value + numUpDown.Increment)) <= numUpDown.Maximum)
+					AndAlso ((numUpDown.Value + numUpDown.Increment) <= numUpDown.Maximum)
 			Catch
 				e.CanExecute = False
 			End Try
@@ -347,7 +343,7 @@ Public Class ByteUpDown
 					' Typed text committed above can already sit on Maximum, so the step is checked
 					' again. An overflowing step throws here and the Catch swallows it, leaving Value
 					' unchanged.
-					If CByte(.Value + .Increment) <= .Maximum Then .Value += .Increment
+					If .Value + .Increment <= .Maximum Then .Value += .Increment
 				End With
 			Catch
 			End Try
@@ -361,7 +357,7 @@ Public Class ByteUpDown
 				' that into CanExecute = False.
 				e.CanExecute = numUpDown.IsEnabled _
 					AndAlso (Not numUpDown.IsMinimum) _
-					AndAlso CByte(numUpDown.Value - numUpDown.Increment) >= numUpDown.Minimum
+					AndAlso numUpDown.Value - numUpDown.Increment >= numUpDown.Minimum
 			Catch
 				e.CanExecute = False
 			End Try
@@ -383,7 +379,7 @@ Public Class ByteUpDown
 
 					.GotoVisualState(VisualStatesEnum.FocusedState)
 
-					If CByte(.Value - .Increment) >= .Minimum Then .Value -= .Increment
+					If .Value - .Increment >= .Minimum Then .Value -= .Increment
 
 				End With
 			Catch
@@ -465,11 +461,9 @@ Public Class ByteUpDown
 				Case Key.Up
 					cmdUp.Execute(Nothing, Me)
 					e.Handled = True
-					Exit Select
 				Case Key.Down
 					cmdDown.Execute(Nothing, Me)
 					e.Handled = True
-					Exit Select
 				Case Else
 					'Ignore this key
 			End Select
@@ -520,10 +514,8 @@ Public Class ByteUpDown
 		Select Case Value
 			Case Minimum
 				SetValue(IsMinimumPropertyKey, True)
-				Exit Select
 			Case Maximum
 				SetValue(IsMaximumPropertyKey, True)
-				Exit Select
 		End Select
 
 		cmdInc1 = TryCast(GetTemplateChild("PART_IncrementUp"), RepeatButton)

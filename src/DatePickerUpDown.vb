@@ -401,7 +401,7 @@ Public Class DatePickerUpDown
                 End If
             End With
             ' The validation rule gets the new start, which may be empty.
-            dtUpDown.rangeDateTimeValidationRule.DateTimeStart = CType(e.NewValue, DateTime?)
+            dtUpDown.rangeDateTimeValidationRule.DateTimeStart = newDisplayDateStartValue
         End If
 
 
@@ -423,7 +423,7 @@ Public Class DatePickerUpDown
                     End If
                 End If
             End With
-            dtUpDown.rangeDateTimeValidationRule.DateTimeEnd = CType(e.NewValue, DateTime?)
+            dtUpDown.rangeDateTimeValidationRule.DateTimeEnd = newDisplayDateEndValue
         End If
 
     End Sub

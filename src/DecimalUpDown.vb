@@ -23,7 +23,7 @@ Public Class DecimalUpDown
     Private Shared Sub ErrorMessageOnIncorrectValueTypeChanged(sender As DependencyObject, e As DependencyPropertyChangedEventArgs)
         Dim d As DecimalUpDown = TryCast(sender, DecimalUpDown)
 
-        If d Is Nothing = False Then
+        If d IsNot Nothing Then
             Try
                 d.DecimalValidationRule.ErrorMessage = CType(e.NewValue, String)
             Catch
@@ -39,7 +39,7 @@ Public Class DecimalUpDown
 
         Dim d As DecimalUpDown = TryCast(sender, DecimalUpDown)
 
-        If d Is Nothing = False Then
+        If d IsNot Nothing Then
             Try
                 d.rangeValidationRule.ErrorMessage = CType(e.NewValue, String)
             Catch
@@ -54,9 +54,9 @@ Public Class DecimalUpDown
     ''' </summary>
     Private Shared Sub onErrorTemplateChanged(sender As DependencyObject, e As DependencyPropertyChangedEventArgs)
         Dim DecUpDown As DecimalUpDown = TryCast(sender, DecimalUpDown)
-        If DecUpDown Is Nothing = False Then
+        If DecUpDown IsNot Nothing Then
             Dim txtValue As TextBox = TryCast(DecUpDown.GetTemplateChild("PART_Value"), TextBox)
-            If txtValue Is Nothing = False Then
+            If txtValue IsNot Nothing Then
                 Try
                     txtValue.SetValue(Validation.ErrorTemplateProperty, CType(e.NewValue, ControlTemplate))
                 Catch
@@ -79,7 +79,7 @@ Public Class DecimalUpDown
     Private Shared Sub onMinimumChanged(sender As DependencyObject, e As DependencyPropertyChangedEventArgs)
         Dim d As DecimalUpDown = TryCast(sender, DecimalUpDown)
 
-        If d Is Nothing = False Then
+        If d IsNot Nothing Then
             With d
                 Dim newValue As Decimal = CDec(e.NewValue)
                 ' Example: Value 5 with Minimum set to 5 gives IsMinimum True, which disables
@@ -103,7 +103,7 @@ Public Class DecimalUpDown
     Private Shared Sub onMaximumChanged(sender As DependencyObject, e As DependencyPropertyChangedEventArgs)
         Dim d As DecimalUpDown = TryCast(sender, DecimalUpDown)
 
-        If d Is Nothing = False Then
+        If d IsNot Nothing Then
             With d
                 Dim newValue As Decimal = CDec(e.NewValue)
                 If newValue = .Value Then
@@ -125,7 +125,7 @@ Public Class DecimalUpDown
     Private Shared Sub onValueChanged(sender As DependencyObject, e As DependencyPropertyChangedEventArgs)
         Dim d As DecimalUpDown = TryCast(sender, DecimalUpDown)
 
-        If d Is Nothing = False Then
+        If d IsNot Nothing Then
             Dim newValue As Decimal = CDec(e.NewValue)
             With d
                 CheckVisualStates(d, newValue)
@@ -170,9 +170,9 @@ Public Class DecimalUpDown
     ''' </summary>
     Private Shared Sub onValueFormatChanged(sender As DependencyObject, e As DependencyPropertyChangedEventArgs)
         Dim DecUpDown As DecimalUpDown = TryCast(sender, DecimalUpDown)
-        If DecUpDown Is Nothing = False Then
+        If DecUpDown IsNot Nothing Then
             Dim txtValue As TextBox = TryCast(DecUpDown.GetTemplateChild("PART_Value"), TextBox)
-            If txtValue Is Nothing = False Then
+            If txtValue IsNot Nothing Then
                 DecUpDown.RefreshBinding(txtValue, CType(e.NewValue, String))
             End If
         End If
@@ -226,7 +226,7 @@ Public Class DecimalUpDown
     Private Shared Sub cmdUp_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
         Dim numUpDown As DecimalUpDown = TryCast(sender, DecimalUpDown)
 
-        If numUpDown Is Nothing = False Then
+        If numUpDown IsNot Nothing Then
             Try
                 ' Both conditions are needed: a full step must fit. Example: Value 98,
                 ' Increment 5, Maximum 100 gives 103, so up is disabled although IsMaximum is
@@ -242,11 +242,11 @@ Public Class DecimalUpDown
     Private Shared Sub cmdUp_Executed(sender As Object, e As ExecutedRoutedEventArgs)
         Dim numUpDown As DecimalUpDown = TryCast(sender, DecimalUpDown)
 
-        If numUpDown Is Nothing = False Then
+        If numUpDown IsNot Nothing Then
             Try
                 With numUpDown
                     Dim txtValue As TextBox = TryCast(.GetTemplateChild("PART_Value"), TextBox)
-                    If txtValue Is Nothing = False Then
+                    If txtValue IsNot Nothing Then
                         ' Pushes the typed text into Value first, so the step starts from what
                         ' is shown. Text that fails the rules is not written, and the step
                         ' then uses the previous Value.
@@ -267,7 +267,7 @@ Public Class DecimalUpDown
     Private Shared Sub cmdDown_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
         Dim numUpDown As DecimalUpDown = TryCast(sender, DecimalUpDown)
 
-        If numUpDown Is Nothing = False Then
+        If numUpDown IsNot Nothing Then
             Try
                 e.CanExecute = numUpDown.IsEnabled AndAlso numUpDown.IsMinimum = False AndAlso (numUpDown.Value - numUpDown.Increment >= numUpDown.Minimum)
             Catch
@@ -279,11 +279,11 @@ Public Class DecimalUpDown
     Private Shared Sub cmdDown_Executed(sender As Object, e As ExecutedRoutedEventArgs)
         Dim numUpDown As DecimalUpDown = TryCast(sender, DecimalUpDown)
 
-        If numUpDown Is Nothing = False Then
+        If numUpDown IsNot Nothing Then
             Try
                 With numUpDown
                     Dim txtValue As TextBox = TryCast(.GetTemplateChild("PART_Value"), TextBox)
-                    If txtValue Is Nothing = False Then
+                    If txtValue IsNot Nothing Then
                         txtValue.Focus()
                         txtValue.GetBindingExpression(TextBox.TextProperty).UpdateSource()
                     End If
@@ -314,11 +314,11 @@ Public Class DecimalUpDown
     ''' </summary>
     Private Sub DecimalUpDown_GotKeyboardFocus(sender As Object, e As KeyboardFocusChangedEventArgs) Handles Me.GotKeyboardFocus
         Dim numUpDown As DecimalUpDown = TryCast(sender, DecimalUpDown)
-        If numUpDown Is Nothing = False Then
+        If numUpDown IsNot Nothing Then
             Try
                 With numUpDown
                     Dim txtValue As TextBox = TryCast(.GetTemplateChild("PART_Value"), TextBox)
-                    If txtValue Is Nothing = False Then
+                    If txtValue IsNot Nothing Then
                         txtValue.Focus()
                     End If
                     .GotoVisualState(VisualStatesEnum.FocusedState)
@@ -331,7 +331,7 @@ Public Class DecimalUpDown
     Private Sub DecimalUpDown_LostKeyboardFocus(sender As Object, e As KeyboardFocusChangedEventArgs) Handles Me.LostKeyboardFocus
         Dim numUpDown As DecimalUpDown = TryCast(sender, DecimalUpDown)
 
-        If numUpDown Is Nothing = False Then
+        If numUpDown IsNot Nothing Then
             CheckVisualStates(numUpDown, numUpDown.Value)
         End If
     End Sub
@@ -339,7 +339,7 @@ Public Class DecimalUpDown
     Private Sub DecimalUpDown_MouseEnter(sender As Object, e As MouseEventArgs) Handles Me.MouseEnter
         Dim numUpDown As DecimalUpDown = TryCast(sender, DecimalUpDown)
 
-        If numUpDown Is Nothing = False Then
+        If numUpDown IsNot Nothing Then
             With numUpDown
                 ' Hover is shown only while the control has no keyboard focus.
                 If .IsEnabled And (.IsKeyboardFocusWithin = False) Then
@@ -352,7 +352,7 @@ Public Class DecimalUpDown
     Private Sub DecimalUpDown_MouseLeave(sender As Object, e As MouseEventArgs) Handles Me.MouseLeave
         Dim numUpDown As DecimalUpDown = TryCast(sender, DecimalUpDown)
 
-        If numUpDown Is Nothing = False Then
+        If numUpDown IsNot Nothing Then
             With numUpDown
                 If .IsEnabled Then
                     CheckVisualStates(numUpDown, .Value)
@@ -364,7 +364,7 @@ Public Class DecimalUpDown
     Private Sub DecimalUpDown_IsEnabledChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles Me.IsEnabledChanged
         Dim numUpDown As DecimalUpDown = TryCast(sender, DecimalUpDown)
 
-        If numUpDown Is Nothing = False Then
+        If numUpDown IsNot Nothing Then
             CheckVisualStates(numUpDown, numUpDown.Value)
         End If
     End Sub
@@ -391,7 +391,7 @@ Public Class DecimalUpDown
 
         Dim txtValue As TextBox = TryCast(Me.GetTemplateChild("PART_Value"), TextBox)
 
-        If txtValue Is Nothing = False Then
+        If txtValue IsNot Nothing Then
 
             Try
 
@@ -411,7 +411,7 @@ Public Class DecimalUpDown
                     .ValidatesOnTargetUpdated = True
                 End With
 
-                If ErrorTemplate Is Nothing = False Then
+                If ErrorTemplate IsNot Nothing Then
                     txtValue.SetValue(Validation.ErrorTemplateProperty, ErrorTemplate)
                 End If
 
@@ -440,13 +440,13 @@ Public Class DecimalUpDown
 
         Dim PART_IncrementUp As RepeatButton = TryCast(Me.GetTemplateChild("PART_IncrementUp"), RepeatButton)
 
-        If PART_IncrementUp Is Nothing = False Then
+        If PART_IncrementUp IsNot Nothing Then
             PART_IncrementUp.Command = cmdUp
         End If
 
         Dim PART_IncrementDown As RepeatButton = TryCast(Me.GetTemplateChild("PART_IncrementDown"), RepeatButton)
 
-        If PART_IncrementDown Is Nothing = False Then
+        If PART_IncrementDown IsNot Nothing Then
             PART_IncrementDown.Command = cmdDown
         End If
 
@@ -466,7 +466,7 @@ Public Class DecimalUpDown
     Private Sub RefreshBinding(ByRef txtValue As TextBox, valueFormat As String)
         Dim _language = Me.Language
 
-        If txtValue Is Nothing = False Then
+        If txtValue IsNot Nothing Then
             Try
 
                 Dim b As New Binding()
@@ -480,7 +480,7 @@ Public Class DecimalUpDown
                     ' Copies the trigger from a binding on Value, so typed text reaches the
                     ' source when the outer binding asks. Without one, the TextBox default applies.
                     Dim valueBinding As Binding = BindingOperations.GetBinding(Me, ValueProperty)
-                    If valueBinding Is Nothing = False Then .UpdateSourceTrigger = valueBinding.UpdateSourceTrigger
+                    If valueBinding IsNot Nothing Then .UpdateSourceTrigger = valueBinding.UpdateSourceTrigger
                     .NotifyOnValidationError = True
 
                     ' An empty language tag, or none set on the control or above it, falls back
@@ -617,18 +617,13 @@ Public Class DecimalUpDown
     Shared Sub New()
         DefaultStyleKeyProperty.OverrideMetadata(GetType(DecimalUpDown), New FrameworkPropertyMetadata(GetType(DecimalUpDown)))
 
-        Dim upCanExecuteHandler As CanExecuteRoutedEventHandler = AddressOf cmdUp_CanExecute
-        Dim upExecutedHandler As ExecutedRoutedEventHandler = AddressOf cmdUp_Executed
         ' Both commands are static and shared by every instance. The sender decides which
         ' control a handler acts on.
         _cmdUp = New RoutedCommand("cmdUp", GetType(UpDownBase))
-
-        Dim downCanExecuteHandler As CanExecuteRoutedEventHandler = AddressOf cmdDown_CanExecute
-        Dim downExecutedHandler As ExecutedRoutedEventHandler = AddressOf cmdDown_Executed
         _cmdDown = New RoutedCommand("cmdDown", GetType(UpDownBase))
 
-        CommandManager.RegisterClassCommandBinding(GetType(DecimalUpDown), New CommandBinding(_cmdUp, upExecutedHandler, upCanExecuteHandler))
-        CommandManager.RegisterClassCommandBinding(GetType(DecimalUpDown), New CommandBinding(_cmdDown, downExecutedHandler, downCanExecuteHandler))
+        CommandManager.RegisterClassCommandBinding(GetType(DecimalUpDown), New CommandBinding(_cmdUp, AddressOf cmdUp_Executed, AddressOf cmdUp_CanExecute))
+        CommandManager.RegisterClassCommandBinding(GetType(DecimalUpDown), New CommandBinding(_cmdDown, AddressOf cmdDown_Executed, AddressOf cmdDown_CanExecute))
 
         ValueFormatProperty.OverrideMetadata(GetType(DecimalUpDown), New FrameworkPropertyMetadata(AddressOf onValueFormatChanged))
         ErrorTemplateProperty.OverrideMetadata(GetType(DecimalUpDown), New FrameworkPropertyMetadata(AddressOf onErrorTemplateChanged))

@@ -12,8 +12,7 @@ Public Class DoubleToGridLengthConverter
     ''' </summary>
     Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
         Try
-            Dim _value As Double = CDbl(value)
-            Return New GridLength(_value, GridUnitType.Pixel)
+            Return New GridLength(CDbl(value), GridUnitType.Pixel)
         Catch ex As Exception
             Return New GridLength(10, GridUnitType.Pixel)
         End Try
@@ -22,9 +21,7 @@ Public Class DoubleToGridLengthConverter
     Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
         Try
             ' Only the number is returned, so a Star or Auto length loses its unit.
-            Dim _gL As GridLength = CType(value, GridLength)
-            targetType = GetType(Double)
-            Return _gL.Value
+            Return CType(value, GridLength).Value
         Catch ex As Exception
             Throw New Exception("Cannot Convert Back to Double")
         End Try

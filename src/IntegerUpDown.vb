@@ -39,7 +39,7 @@ Public Class IntegerUpDown
     ''' Minimum or Maximum reach the active binding without rebuilding it.
     ''' </summary>
     Private integerValidationRule As New NumericValidationRule() With {.NumericType = NumericValidationRule.NumericTypes.IntegerType}
-    Private rangeValidationRule As New NumericRangeValidationRule() With {.NumericType = (NumericRangeValidationRule.NumericTypes.IntegerType)}
+    Private rangeValidationRule As New NumericRangeValidationRule() With {.NumericType = NumericRangeValidationRule.NumericTypes.IntegerType}
 
 #Region "Dependency Properties"
 
@@ -73,8 +73,7 @@ Public Class IntegerUpDown
 
             ' Keeps typed text checked against the new Minimum. Value itself is not coerced,
             ' so it may now lie below Minimum.
-            Dim rule As NumericRangeValidationRule = (localNud.rangeValidationRule)
-            rule.MinimumValue = newMinimum
+            localNud.rangeValidationRule.MinimumValue = newMinimum
 
             localNud.RaiseEvent(New RoutedPropertyChangedEventArgs(Of Integer)(CInt(e.OldValue), newMinimum, MinimumChangedEvent))
 
@@ -113,8 +112,7 @@ Public Class IntegerUpDown
 
             ' Keeps typed text checked against the new Maximum. Value itself is not coerced,
             ' so it may now lie above Maximum.
-            Dim rule As NumericRangeValidationRule = (localNud.rangeValidationRule)
-            rule.MaximumValue = newMaximum
+            localNud.rangeValidationRule.MaximumValue = newMaximum
 
             localNud.RaiseEvent(New RoutedPropertyChangedEventArgs(Of Integer)(CInt(e.OldValue), newMaximum, MaximumChangedEvent))
 
@@ -680,7 +678,7 @@ Public Class IntegerUpDown
     End Sub
 
     Private Overloads Sub RefreshBinding(ByRef txtValue As TextBox, valueFormat As String)
-        Dim lang As Markup.XmlLanguage = CType(Me.Language, Markup.XmlLanguage)
+        Dim lang As Markup.XmlLanguage = Me.Language
 
         If txtValue IsNot Nothing Then
             Try

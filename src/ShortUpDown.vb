@@ -406,7 +406,7 @@ Public Class ShortUpDown
                 ' Value + Increment is computed as Short and throws on overflow under VB's
                 ' default checking, which the Catch turns into False. For example, 32760 + 10
                 ' exceeds 32767, so the up button disables instead of wrapping.
-                e.CanExecute = (numUpDown.IsEnabled AndAlso Not numUpDown.IsMaximum AndAlso Not (CShort(numUpDown.Value + numUpDown.Increment) > numUpDown.Maximum))
+                e.CanExecute = (numUpDown.IsEnabled AndAlso Not numUpDown.IsMaximum AndAlso Not (numUpDown.Value + numUpDown.Increment > numUpDown.Maximum))
 
             Catch
                 e.CanExecute = False
@@ -436,7 +436,7 @@ Public Class ShortUpDown
                     ' Typed text committed above can already sit on Maximum, so the step is
                     ' checked again. If the sum overflows, the Catch swallows the exception and
                     ' Value keeps its old number.
-                    If CShort(.Value + .Increment) <= .Maximum Then numUpDown.Value += .Increment
+                    If .Value + .Increment <= .Maximum Then numUpDown.Value += .Increment
                 End With
             Catch
 
@@ -455,7 +455,7 @@ Public Class ShortUpDown
             Try
                 ' Same overflow rule downward. For example, -32760 - 10 is below -32768,
                 ' throws, and CanExecute becomes False.
-                e.CanExecute = (numUpDown.IsEnabled AndAlso Not numUpDown.IsMinimum AndAlso Not (CShort(numUpDown.Value - numUpDown.Increment) < numUpDown.Minimum))
+                e.CanExecute = (numUpDown.IsEnabled AndAlso Not numUpDown.IsMinimum AndAlso Not (numUpDown.Value - numUpDown.Increment < numUpDown.Minimum))
 
             Catch
                 e.CanExecute = False
@@ -479,7 +479,7 @@ Public Class ShortUpDown
                     End If
 
                     .GotoVisualState(VisualStatesEnum.FocusedState)
-                    If CShort(.Value - .Increment) >= .Minimum Then numUpDown.Value -= .Increment
+                    If .Value - .Increment >= .Minimum Then numUpDown.Value -= .Increment
                 End With
             Catch
             End Try

@@ -27,8 +27,8 @@ Public Class SingleUpDown
     ''' The rules are per-instance objects. They are added to each rebuilt text binding, so
     ''' changing their properties affects the live binding without rebuilding it.
     ''' </summary>
-    Private SingleValidationRule As New NumericValidationRule With {.NumericType = Zenrilin.WPF.Controls.UpDownControls.NumericValidationRule.NumericTypes.SingleType}
-    Private rangeValidationRule As New NumericRangeValidationRule With {.NumericType = Zenrilin.WPF.Controls.UpDownControls.NumericRangeValidationRule.NumericTypes.SingleType}
+    Private SingleValidationRule As New NumericValidationRule With {.NumericType = NumericValidationRule.NumericTypes.SingleType}
+    Private rangeValidationRule As New NumericRangeValidationRule With {.NumericType = NumericRangeValidationRule.NumericTypes.SingleType}
 
 #End Region
 
