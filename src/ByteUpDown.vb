@@ -472,9 +472,9 @@ Public Class ByteUpDown
 	End Sub
 	Public Overrides Sub OnApplyTemplate()
 		Dim txtVal As TextBox
-		Dim cmdInc1 As RepeatButton
+		Dim incrementUp As RepeatButton
 
-		Dim cmdInc2 As RepeatButton
+		Dim incrementDown As RepeatButton
 
 		MyBase.OnApplyTemplate()
 		txtVal = TryCast(GetTemplateChild("PART_Value"), TextBox)
@@ -518,15 +518,15 @@ Public Class ByteUpDown
 				SetValue(IsMaximumPropertyKey, True)
 		End Select
 
-		cmdInc1 = TryCast(GetTemplateChild("PART_IncrementUp"), RepeatButton)
-		If cmdInc1 IsNot Nothing Then
+		incrementUp = TryCast(GetTemplateChild("PART_IncrementUp"), RepeatButton)
+		If incrementUp IsNot Nothing Then
 			' The Up key drives the same command through PreviewKeyUp.
-			cmdInc1.Command = cmdUp
+			incrementUp.Command = cmdUp
 		End If
 
-		cmdInc2 = TryCast(GetTemplateChild("PART_IncrementDown"), RepeatButton)
-		If cmdInc2 IsNot Nothing Then
-			cmdInc2.Command = cmdDown
+		incrementDown = TryCast(GetTemplateChild("PART_IncrementDown"), RepeatButton)
+		If incrementDown IsNot Nothing Then
+			incrementDown.Command = cmdDown
 		End If
 		CheckVisualStates(Me, Value)
 	End Sub
@@ -537,9 +537,9 @@ Public Class ByteUpDown
 		Dim uiLang As XmlLanguage = Language
 		If txtValue IsNot Nothing Then
 			Try
-				Dim numBnding As New Binding()
+				Dim numBinding As New Binding()
 
-				With numBnding
+				With numBinding
 					' The text box sits inside this control's template, so the nearest ByteUpDown
 					' ancestor is the owning control.
 					.RelativeSource = New RelativeSource(RelativeSourceMode.FindAncestor, GetType(ByteUpDown), 1)
@@ -579,7 +579,7 @@ Public Class ByteUpDown
 				' The old binding is cleared so the new one, with its format and culture, fully
 				' replaces it.
 				BindingOperations.ClearBinding(txtValue, TextBox.TextProperty)
-				txtValue.SetBinding(TextBox.TextProperty, numBnding)
+				txtValue.SetBinding(TextBox.TextProperty, numBinding)
 			Catch
 			End Try
 		End If

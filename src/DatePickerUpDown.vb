@@ -33,7 +33,7 @@ Public Class DatePickerUpDown
     ''' </summary>
     Public Shared ReadOnly SelectedDateProperty As DependencyProperty = DependencyProperty.Register("SelectedDate", GetType(DateTime?), GetType(DatePickerUpDown), New FrameworkPropertyMetadata(New DateTime?, New PropertyChangedCallback(AddressOf onSelectedDateChanged)), AddressOf ValidateNullableDateTimeValue)
     ''' <summary>
-    ''' Gets/sets the date of the DatePickerUpDownUpDown; The content of the DatePickerUpDown represents this property
+    ''' Gets/sets the date of the DatePickerUpDown; The content of the DatePickerUpDown represents this property
     ''' </summary>
     <Category("Miscellaneous")>
     Public Property SelectedDate() As DateTime?
@@ -308,12 +308,12 @@ Public Class DatePickerUpDown
 
         Dim dtp As DatePickerUpDown = TryCast(sender, DatePickerUpDown)
         If dtp IsNot Nothing Then
-            Dim dateTMP As DatePicker = TryCast(dtp.GetTemplateChild("PART_DatePicker"), DatePicker)
-            If dateTMP IsNot Nothing Then
+            Dim dtPicker As DatePicker = TryCast(dtp.GetTemplateChild("PART_DatePicker"), DatePicker)
+            If dtPicker IsNot Nothing Then
                 Try
                     ' Applies the error template to the inner picker once the template has been
                     ' applied; before that, OnApplyTemplate applies it. A cast failure is ignored.
-                    dateTMP.SetValue(Validation.ErrorTemplateProperty, CType(e.NewValue, ControlTemplate))
+                    dtPicker.SetValue(Validation.ErrorTemplateProperty, CType(e.NewValue, ControlTemplate))
                 Catch ex As Exception
                 End Try
             End If
@@ -449,7 +449,7 @@ Public Class DatePickerUpDown
 #End Region
 
 
-#Region "DatePickerUpUp Validation Rule"
+#Region "DatePickerUpDown Validation Rules"
 
     ''' <summary>
     ''' Accepts any value that casts to a nullable date, including Nothing. A failed cast makes
@@ -853,9 +853,9 @@ Public Class DatePickerUpDown
 
     Public Overrides Sub OnApplyTemplate()
         MyBase.OnApplyTemplate()
-        Dim dtTextElement As DatePicker = TryCast(Me.GetTemplateChild("PART_DatePicker"), DatePicker)
+        Dim dtPicker As DatePicker = TryCast(Me.GetTemplateChild("PART_DatePicker"), DatePicker)
         Dim lang As XmlLanguage = Me.Language
-        If dtTextElement IsNot Nothing Then
+        If dtPicker IsNot Nothing Then
 
             Dim cult As CultureInfo
             ' An empty Language tag falls back to a copy of the current culture. The chosen
@@ -872,12 +872,12 @@ Public Class DatePickerUpDown
                 .ErrorMessage = ErrorMessageOnValueOutOfRange
                 .DateTimeStart = Me.DisplayDateStart
                 .DateTimeEnd = Me.DisplayDateEnd
-                .BlackoutDates = dtTextElement.BlackoutDates
+                .BlackoutDates = dtPicker.BlackoutDates
                 .ValidatesOnTargetUpdated = True
             End With
 
             ' An ErrorTemplate set before the template existed is applied here.
-            If Me.ErrorTemplate IsNot Nothing Then dtTextElement.SetValue(Validation.ErrorTemplateProperty, Me.ErrorTemplate)
+            If Me.ErrorTemplate IsNot Nothing Then dtPicker.SetValue(Validation.ErrorTemplateProperty, Me.ErrorTemplate)
 
             Dim selectedDateBinding As New Binding
             With selectedDateBinding
@@ -900,8 +900,8 @@ Public Class DatePickerUpDown
                 End If
                 ' Any earlier binding on the picker property is cleared first, so only the
                 ' template-parent binding stays in effect.
-                BindingOperations.ClearBinding(dtTextElement, DatePicker.SelectedDateProperty)
-                dtTextElement.SetBinding(DatePicker.SelectedDateProperty, selectedDateBinding)
+                BindingOperations.ClearBinding(dtPicker, DatePicker.SelectedDateProperty)
+                dtPicker.SetBinding(DatePicker.SelectedDateProperty, selectedDateBinding)
             End With
 
             Dim displayDateStartBinding As New Binding
@@ -909,8 +909,8 @@ Public Class DatePickerUpDown
                 .RelativeSource = New RelativeSource(RelativeSourceMode.TemplatedParent)
                 .Path = New PropertyPath("DisplayDateStart")
                 .Mode = BindingMode.OneWay
-                BindingOperations.ClearBinding(dtTextElement, DatePicker.DisplayDateStartProperty)
-                dtTextElement.SetBinding(DatePicker.DisplayDateStartProperty, displayDateStartBinding)
+                BindingOperations.ClearBinding(dtPicker, DatePicker.DisplayDateStartProperty)
+                dtPicker.SetBinding(DatePicker.DisplayDateStartProperty, displayDateStartBinding)
             End With
 
             Dim displayDateEndBinding As New Binding
@@ -918,8 +918,8 @@ Public Class DatePickerUpDown
                 .RelativeSource = New RelativeSource(RelativeSourceMode.TemplatedParent)
                 .Path = New PropertyPath("DisplayDateEnd")
                 .Mode = BindingMode.OneWay
-                BindingOperations.ClearBinding(dtTextElement, DatePicker.DisplayDateEndProperty)
-                dtTextElement.SetBinding(DatePicker.DisplayDateEndProperty, displayDateEndBinding)
+                BindingOperations.ClearBinding(dtPicker, DatePicker.DisplayDateEndProperty)
+                dtPicker.SetBinding(DatePicker.DisplayDateEndProperty, displayDateEndBinding)
             End With
 
             Dim displayDateBinding As New Binding
@@ -927,8 +927,8 @@ Public Class DatePickerUpDown
                 .RelativeSource = New RelativeSource(RelativeSourceMode.TemplatedParent)
                 .Path = New PropertyPath("DisplayDate")
                 .Mode = BindingMode.OneWay
-                BindingOperations.ClearBinding(dtTextElement, DatePicker.DisplayDateProperty)
-                dtTextElement.SetBinding(DatePicker.DisplayDateProperty, displayDateBinding)
+                BindingOperations.ClearBinding(dtPicker, DatePicker.DisplayDateProperty)
+                dtPicker.SetBinding(DatePicker.DisplayDateProperty, displayDateBinding)
             End With
 
             Dim selectedDateFormatBinding As New Binding
@@ -936,8 +936,8 @@ Public Class DatePickerUpDown
                 .RelativeSource = New RelativeSource(RelativeSourceMode.TemplatedParent)
                 .Path = New PropertyPath("SelectedDateFormat")
                 .Mode = BindingMode.OneWay
-                BindingOperations.ClearBinding(dtTextElement, DatePicker.SelectedDateFormatProperty)
-                dtTextElement.SetBinding(DatePicker.SelectedDateFormatProperty, selectedDateFormatBinding)
+                BindingOperations.ClearBinding(dtPicker, DatePicker.SelectedDateFormatProperty)
+                dtPicker.SetBinding(DatePicker.SelectedDateFormatProperty, selectedDateFormatBinding)
             End With
 
             Dim firstDayOfWeekBinding As New Binding
@@ -945,8 +945,8 @@ Public Class DatePickerUpDown
                 .RelativeSource = New RelativeSource(RelativeSourceMode.TemplatedParent)
                 .Path = New PropertyPath("FirstDayOfWeek")
                 .Mode = BindingMode.OneWay
-                BindingOperations.ClearBinding(dtTextElement, DatePicker.FirstDayOfWeekProperty)
-                dtTextElement.SetBinding(DatePicker.FirstDayOfWeekProperty, firstDayOfWeekBinding)
+                BindingOperations.ClearBinding(dtPicker, DatePicker.FirstDayOfWeekProperty)
+                dtPicker.SetBinding(DatePicker.FirstDayOfWeekProperty, firstDayOfWeekBinding)
             End With
 
             Dim isDropDownOpenBinding As New Binding
@@ -954,8 +954,8 @@ Public Class DatePickerUpDown
                 .RelativeSource = New RelativeSource(RelativeSourceMode.TemplatedParent)
                 .Path = New PropertyPath("IsDropDownOpen")
                 .Mode = BindingMode.OneWay
-                BindingOperations.ClearBinding(dtTextElement, DatePicker.IsDropDownOpenProperty)
-                dtTextElement.SetBinding(DatePicker.IsDropDownOpenProperty, isDropDownOpenBinding)
+                BindingOperations.ClearBinding(dtPicker, DatePicker.IsDropDownOpenProperty)
+                dtPicker.SetBinding(DatePicker.IsDropDownOpenProperty, isDropDownOpenBinding)
             End With
 
             Dim isTodayHighlightedBinding As New Binding
@@ -963,8 +963,8 @@ Public Class DatePickerUpDown
                 .RelativeSource = New RelativeSource(RelativeSourceMode.TemplatedParent)
                 .Path = New PropertyPath("IsTodayHighlighted")
                 .Mode = BindingMode.OneWay
-                BindingOperations.ClearBinding(dtTextElement, DatePicker.IsTodayHighlightedProperty)
-                dtTextElement.SetBinding(DatePicker.IsTodayHighlightedProperty, isTodayHighlightedBinding)
+                BindingOperations.ClearBinding(dtPicker, DatePicker.IsTodayHighlightedProperty)
+                dtPicker.SetBinding(DatePicker.IsTodayHighlightedProperty, isTodayHighlightedBinding)
             End With
 
             Dim textBinding As New Binding
@@ -974,8 +974,8 @@ Public Class DatePickerUpDown
                 ' The picker's text flows out to Text, but setting Text on this control never
                 ' changes the picker.
                 .Mode = BindingMode.OneWayToSource
-                BindingOperations.ClearBinding(dtTextElement, DatePicker.TextProperty)
-                dtTextElement.SetBinding(DatePicker.TextProperty, textBinding)
+                BindingOperations.ClearBinding(dtPicker, DatePicker.TextProperty)
+                dtPicker.SetBinding(DatePicker.TextProperty, textBinding)
             End With
 
             Dim calendarStyleBinding As New Binding
@@ -983,17 +983,17 @@ Public Class DatePickerUpDown
                 .RelativeSource = New RelativeSource(RelativeSourceMode.TemplatedParent)
                 .Path = New PropertyPath("CalendarStyle")
                 .Mode = BindingMode.OneWay
-                BindingOperations.ClearBinding(dtTextElement, DatePicker.CalendarStyleProperty)
-                dtTextElement.SetBinding(DatePicker.CalendarStyleProperty, calendarStyleBinding)
+                BindingOperations.ClearBinding(dtPicker, DatePicker.CalendarStyleProperty)
+                dtPicker.SetBinding(DatePicker.CalendarStyleProperty, calendarStyleBinding)
             End With
 
 
             ' Removing before adding keeps a reapplied template that returns the same picker
             ' from getting the handlers twice.
-            RemoveHandler dtTextElement.SelectedDateChanged, AddressOf dtPicker_SelectedDateChanged
-            RemoveHandler dtTextElement.Loaded, AddressOf dtPicker_Loaded
-            AddHandler dtTextElement.SelectedDateChanged, AddressOf dtPicker_SelectedDateChanged
-            AddHandler dtTextElement.Loaded, AddressOf dtPicker_Loaded
+            RemoveHandler dtPicker.SelectedDateChanged, AddressOf dtPicker_SelectedDateChanged
+            RemoveHandler dtPicker.Loaded, AddressOf dtPicker_Loaded
+            AddHandler dtPicker.SelectedDateChanged, AddressOf dtPicker_SelectedDateChanged
+            AddHandler dtPicker.Loaded, AddressOf dtPicker_Loaded
 
         End If
 
@@ -1058,9 +1058,9 @@ Public Class DatePickerUpDown
                 ' is missing.
                 Dim presenterTextBox As DatePickerTextBox = CType(dtPicker.Template.FindName("PART_TextBox", dtPicker), DatePickerTextBox)
                 If presenterTextBox IsNot Nothing Then
-                    Dim tb = CType(presenterTextBox.Template.FindName("PART_Watermark", presenterTextBox), ContentControl)
-                    If tb IsNot Nothing Then
-                        tb.Content = Me.DatePickerWatermark
+                    Dim watermark = CType(presenterTextBox.Template.FindName("PART_Watermark", presenterTextBox), ContentControl)
+                    If watermark IsNot Nothing Then
+                        watermark.Content = Me.DatePickerWatermark
                     End If
                 End If
 
@@ -1083,9 +1083,9 @@ Public Class DatePickerUpDown
     End Sub
 
     Private Sub ChangePopupStyleDatePickerTextBox(ByVal dtPicker As DatePicker, ByVal newstyle As Style)
-        Dim dtPickerTextBox As Popup = CType(dtPicker.Template.FindName("PART_Popup", dtPicker), Popup)
-        If dtPickerTextBox IsNot Nothing Then
-            dtPickerTextBox.Style = newstyle
+        Dim datePickerPopup As Popup = CType(dtPicker.Template.FindName("PART_Popup", dtPicker), Popup)
+        If datePickerPopup IsNot Nothing Then
+            datePickerPopup.Style = newstyle
         End If
     End Sub
 #End Region

@@ -462,11 +462,11 @@ Public Class DoubleUpDown
         End If
     End Sub
     Private Shared Sub cmdUp_Executed(ByVal sender As Object, ByVal e As System.Windows.Input.ExecutedRoutedEventArgs)
-        Dim newNumericUpDown As DoubleUpDown = TryCast(sender, DoubleUpDown)
-        If newNumericUpDown IsNot Nothing Then
+        Dim numericUpDownControl As DoubleUpDown = TryCast(sender, DoubleUpDown)
+        If numericUpDownControl IsNot Nothing Then
             Try
 
-                With newNumericUpDown
+                With numericUpDownControl
                     Dim txtValue As TextBox = TryCast(.GetTemplateChild("PART_Value"), TextBox)
 
                     If txtValue IsNot Nothing Then
@@ -505,11 +505,11 @@ Public Class DoubleUpDown
         End If
     End Sub
     Private Shared Sub cmdDown_Executed(ByVal sender As Object, ByVal e As System.Windows.Input.ExecutedRoutedEventArgs)
-        Dim newNumericUpDown As DoubleUpDown = TryCast(sender, DoubleUpDown)
-        If newNumericUpDown IsNot Nothing Then
+        Dim numericUpDownControl As DoubleUpDown = TryCast(sender, DoubleUpDown)
+        If numericUpDownControl IsNot Nothing Then
             Try
 
-                With newNumericUpDown
+                With numericUpDownControl
                     Dim txtValue As TextBox = TryCast(.GetTemplateChild("PART_Value"), TextBox)
                     If txtValue IsNot Nothing Then
                         'force LostKeyboardFocus
@@ -545,11 +545,11 @@ Public Class DoubleUpDown
     End Sub
 
     Private Sub DoubleUpDown_GotKeyboardFocus(ByVal sender As Object, ByVal e As KeyboardFocusChangedEventArgs) Handles Me.GotKeyboardFocus
-        Dim newNumericUpDown As DoubleUpDown = TryCast(sender, DoubleUpDown)
-        If newNumericUpDown IsNot Nothing Then
+        Dim numericUpDownControl As DoubleUpDown = TryCast(sender, DoubleUpDown)
+        If numericUpDownControl IsNot Nothing Then
             Try
 
-                With newNumericUpDown
+                With numericUpDownControl
                     Dim txtValue As TextBox = TryCast(.GetTemplateChild("PART_Value"), TextBox)
                     If txtValue IsNot Nothing Then
                         ' GotKeyboardFocus bubbles, so this also runs when the TextBox itself

@@ -452,10 +452,10 @@ Public Class LongUpDown
     End Sub
 
     Private Sub LongUpDown_GotKeyboardFocus(ByVal sender As Object, ByVal e As System.Windows.Input.KeyboardFocusChangedEventArgs) Handles Me.GotKeyboardFocus
-        Dim tbUpDown As LongUpDown = TryCast(sender, LongUpDown)
-        If tbUpDown IsNot Nothing Then
+        Dim numUpDown As LongUpDown = TryCast(sender, LongUpDown)
+        If numUpDown IsNot Nothing Then
             Try
-                With tbUpDown
+                With numUpDown
                     'Need to set isFocused on the internal textbox so
                     'that user doesnt need to click twice i.e. once to focus
                     'the control, when the control is already focused in terms

@@ -305,19 +305,19 @@ Public Class SingleUpDown
 
         Dim number As SingleUpDown = TryCast(sender, SingleUpDown)
         If number IsNot Nothing Then
-            Dim intValue As Single = CSng(e.NewValue)
+            Dim newValue As Single = CSng(e.NewValue)
             With number
-                CheckVisualStates(number, intValue)
+                CheckVisualStates(number, newValue)
 
                 ' When Minimum equals Maximum, both flags must be True. The Select Case below
                 ' would take only its first matching Case and clear the other flag.
-                If intValue = .Minimum And intValue = .Maximum Then
+                If newValue = .Minimum And newValue = .Maximum Then
                     .SetValue(UpDownBase.IsMinimumPropertyKey, True)
                     .SetValue(UpDownBase.IsMaximumPropertyKey, True)
                 Else
                     ' Cases are tested in order. For example, with Minimum 0 and Maximum 10,
                     ' Value 10 sets IsMaximum True and IsMinimum False.
-                    Select Case intValue
+                    Select Case newValue
                         Case .Minimum
                             .SetValue(UpDownBase.IsMinimumPropertyKey, True)
                             .SetValue(UpDownBase.IsMaximumPropertyKey, False)
@@ -332,7 +332,7 @@ Public Class SingleUpDown
 
                 ' Raised after the flags are set, so handlers that read IsMinimum or IsMaximum
                 ' see the new state.
-                .RaiseEvent(New RoutedPropertyChangedEventArgs(Of Single)(CSng(e.OldValue), intValue, ValueChangedEvent))
+                .RaiseEvent(New RoutedPropertyChangedEventArgs(Of Single)(CSng(e.OldValue), newValue, ValueChangedEvent))
             End With
         End If
     End Sub
@@ -480,7 +480,7 @@ Public Class SingleUpDown
     End Sub
 #End Region
 
-#Region " SingleNumericUpDown_GotKeyboardFocus "
+#Region " SingleUpDown_GotKeyboardFocus "
     Private Sub SingleUpDown_GotKeyboardFocus(sender As Object, e As System.Windows.Input.KeyboardFocusChangedEventArgs) Handles Me.GotKeyboardFocus
         Dim numUpDown As SingleUpDown = TryCast(sender, SingleUpDown)
         If numUpDown IsNot Nothing Then
@@ -498,7 +498,7 @@ Public Class SingleUpDown
     End Sub
 #End Region
 
-#Region " SingleNumericUpDown_LostKeyboardFocus "
+#Region " SingleUpDown_LostKeyboardFocus "
     Private Sub SingleUpDown_LostKeyboardFocus(sender As Object, e As System.Windows.Input.KeyboardFocusChangedEventArgs) Handles Me.LostKeyboardFocus
         Dim numUpDown As SingleUpDown = TryCast(sender, SingleUpDown)
         If numUpDown IsNot Nothing Then
@@ -546,7 +546,7 @@ Public Class SingleUpDown
     End Sub
 #End Region
 
-#Region " SingleUpDown_KeyPress "
+#Region " SingleUpDown_PreviewKeyUp "
     ''' <summary>
     ''' Acts on key release, so holding an arrow key gives a single step. Setting Handled stops
     ''' the key from reaching later handlers.
@@ -626,18 +626,18 @@ Public Class SingleUpDown
         End If
 
 #Region " PART_IncrementUp "
-        Dim txtUp As System.Windows.Controls.Primitives.RepeatButton = TryCast(Me.GetTemplateChild("PART_IncrementUp"), System.Windows.Controls.Primitives.RepeatButton)
-        If txtUp IsNot Nothing Then
+        Dim incrementUp As System.Windows.Controls.Primitives.RepeatButton = TryCast(Me.GetTemplateChild("PART_IncrementUp"), System.Windows.Controls.Primitives.RepeatButton)
+        If incrementUp IsNot Nothing Then
             ' The button's enabled state follows cmdUp_CanExecute, so it greys out at the
             ' upper limit.
-            txtUp.Command = cmdUp
+            incrementUp.Command = cmdUp
         End If
 #End Region
 
 #Region " PART_IncrementDown "
-        Dim txtDown As System.Windows.Controls.Primitives.RepeatButton = TryCast(Me.GetTemplateChild("PART_IncrementDown"), System.Windows.Controls.Primitives.RepeatButton)
-        If txtDown IsNot Nothing Then
-            txtDown.Command = cmdDown
+        Dim incrementDown As System.Windows.Controls.Primitives.RepeatButton = TryCast(Me.GetTemplateChild("PART_IncrementDown"), System.Windows.Controls.Primitives.RepeatButton)
+        If incrementDown IsNot Nothing Then
+            incrementDown.Command = cmdDown
         End If
 #End Region
 
@@ -656,7 +656,7 @@ Public Class SingleUpDown
     ''' binding cannot be changed once it is in use.
     ''' </summary>
     Private Sub RefreshBinding(ByRef txtValue As TextBox, newFormat As String)
-        Dim Valueculture As XmlLanguage = Me.Language
+        Dim valueLanguage As XmlLanguage = Me.Language
         If txtValue IsNot Nothing Then
             Try
                 Dim binding_txtvalue As New Binding()
@@ -674,8 +674,8 @@ Public Class SingleUpDown
                     .NotifyOnValidationError = True
                     ' An empty language tag, or none set on the control or above it, gives no
                     ' culture to use, so the current culture is used instead.
-                    If Valueculture.ToString.Length > 0 AndAlso DependencyPropertyHelper.GetValueSource(Me, LanguageProperty).BaseValueSource <> BaseValueSource.Default Then
-                        .ConverterCulture = Valueculture.GetSpecificCulture
+                    If valueLanguage.ToString.Length > 0 AndAlso DependencyPropertyHelper.GetValueSource(Me, LanguageProperty).BaseValueSource <> BaseValueSource.Default Then
+                        .ConverterCulture = valueLanguage.GetSpecificCulture
                     Else
                         .ConverterCulture = New System.Globalization.CultureInfo(System.Globalization.CultureInfo.CurrentCulture.Name)
                     End If
